@@ -17,14 +17,14 @@ Public Class CMySort
     Public Function Compare(ByVal x As Object, ByVal y As Object) As Integer Implements IComparer.Compare
 
         Select Case intCompType
-            Case enuSortOrder.DateAsc
+            Case enuSortOrder.FileDateAsc
                 Return CType(x, FTPFile).FileDate.CompareTo(CType(y, FTPFile).FileDate)
 
             ' The Desc cases swap x and y to reverse the order.
-            Case enuSortOrder.SizeDesc
+            Case enuSortOrder.LengthDesc
                 Return CType(y, FTPFile).Lenght.CompareTo(CType(x, FTPFile).Lenght)
 
-            Case enuSortOrder.SizeAsc
+            Case enuSortOrder.LengthAsc
                 Return CType(x, FTPFile).Lenght.CompareTo(CType(y, FTPFile).Lenght)
 
             ' NameDesc puts names in rising culture-sensitive order and NameAsc in falling order.
@@ -42,10 +42,10 @@ Public Class CMySort
                 Return CType(y, FTPFile).Attrib.CompareTo(CType(x, FTPFile).Attrib)
 
             ' IsADir is a Char, so entries order by character code.
-            Case enuSortOrder.IsDirAsc
+            Case enuSortOrder.DirAsc
                 Return CType(x, FTPFile).IsADir.CompareTo(CType(y, FTPFile).IsADir)
 
-            Case enuSortOrder.IsDirDesc
+            Case enuSortOrder.DirDesc
                 Return CType(y, FTPFile).IsADir.CompareTo(CType(x, FTPFile).IsADir)
 
             ' Day, Month, Time and Year are strings and compare as text: "10" sorts before "9",

@@ -28,7 +28,7 @@ Public Class FTPFile
     Dim m_Name As String
     Dim m_Extension As String
     ''' <summary>
-    ''' Stays at DateTime.MinValue until set, so unset entries sort first under DateAsc.
+    ''' Stays at DateTime.MinValue until set, so unset entries sort first under FileDateAsc.
     ''' </summary>
     Dim m_FileDate As DateTime
 
