@@ -569,7 +569,18 @@ Public Class CustomFtp
         Risposta = FtpCommand.DoCommand("RETR " & theName)
 
         'Risposte consentite in ricezione file..prima della fine file          
-        If ResponceControls(Risposta, "125,150") = False Then Corretto = False
+        If ResponceControls(Risposta, "125,150") = False Then Return False
+
+        'Scrivo il contenuto del canale dati nel file locale
+        If FtpData.GetFile(PathDestinaz, Progress, Not SenzBar) = False Then Corretto = False
+
+        'Terminazione del processo di trasferimento e pulizia  del canale di comando
+        Risposta = FtpCommand.DoCommand("")
+
+        If SenzBar = False Then
+            Progress.Value = 0
+            Progress.Refresh()
+        End If
 
         Return Corretto
     End Function
