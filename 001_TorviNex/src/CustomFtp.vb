@@ -295,7 +295,7 @@ Public Class CustomFtp
                         sString = sString.Remove(sString.LastIndexOf(" "), sString.Length - sString.LastIndexOf(" "))
                         FFTP_File.Name = Data.TrimStart(ch3).TrimEnd(ch3)
                         sString = sString.TrimEnd(ch3)
-                        If FFTP_File.Attrib.ToUpper <> "D" Then
+                        If UCase(FFTP_File.IsADir) <> "D" Then
                             ' The last four characters, for example ".txt" from "a.txt".
                             FFTP_File.Extension = Right(FFTP_File.Name, 4)
                         Else

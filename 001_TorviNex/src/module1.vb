@@ -1,4 +1,4 @@
-Module module1
+Public Module module1
 
     ''' <summary>
     ''' Built on first use of the module. Its constructor reads Config, so any read error surfaces

@@ -1,4 +1,4 @@
-Module module1
+Public Module module1
     ''' <summary>
     ''' One Setting instance shared by the whole assembly, created on first use of this module.
     ''' </summary>
