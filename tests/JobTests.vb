@@ -1,0 +1,193 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Windows.Forms
+Imports Xunit
+
+''' <summary>The jobs of ../shared/JOBS.md that talk to vsftpd, each run for both parts.</summary>
+<Collection("ftp")>
+Public Class JobTests
+
+    <Theory, InlineData("TorviNex"), InlineData("MeldaBex")>
+    Public Sub OpenAndCloseSession(ByVal part As String)
+        Dim ftp As Object = Make(part, "CustomFtp", LogPath(part), 100, Lvl(part, "Messages"))
+        ftp.FTP_StartCommInit(5, 1, 1, 0, 0)
+        Assert.True(ftp.Connect("127.0.0.1", FtpServer.Port))
+        ' True only when USER got 331, PASS 230, PWD 257 and SYST 215, the greeting read before.
+        Assert.True(ftp.FTP_LogicalConnect("anonymous", "tester@example.com"))
+        Assert.True(ftp.Autenticated)
+        Assert.True(ftp.CloseConnection())
+    End Sub
+
+    <Theory, InlineData("TorviNex"), InlineData("MeldaBex")>
+    Public Sub RefusedLoginAndClosedPort(ByVal part As String)
+        Dim ftp As Object = Make(part, "CustomFtp", LogPath(part), 100, Lvl(part, "Messages"))
+        ftp.FTP_StartCommInit(5, 1, 1, 0, 0)
+        Assert.True(ftp.Connect("127.0.0.1", FtpServer.Port))
+        Assert.False(ftp.FTP_LogicalConnect("nobody", "secret"))
+        Assert.False(ftp.Autenticated)
+        ftp.CloseConnection()
+
+        Dim free As New TcpListener(IPAddress.Loopback, 0)
+        free.Start()
+        Dim closedPort As Integer = CType(free.LocalEndpoint, IPEndPoint).Port
+        free.Stop()
+        Assert.False(ftp.Connect("127.0.0.1", closedPort))
+    End Sub
+
+    <Theory, InlineData("TorviNex"), InlineData("MeldaBex")>
+    Public Sub ListFolder(ByVal part As String)
+        Dim dir As String = FtpServer.Folder(part & "-list")
+        File.WriteAllBytes(FtpServer.Local(dir & "/report.txt"), Bytes(1234))
+        File.SetLastWriteTimeUtc(FtpServer.Local(dir & "/report.txt"), New Date(2020, 3, 5, 12, 0, 0))
+        Directory.CreateDirectory(FtpServer.Local(dir & "/sub"))
+        Dim ftp As Object = Session(part)
+        Dim list As Object = Make(part, "FTPListaFile")
+        Assert.True(ftp.FTP_Cwd(dir))
+        Assert.True(ftp.FTP_List(list))
+        ftp.CloseConnection()
+
+        Assert.Equal(2, list.Count())
+        Dim f As Object = If(list(0).Name = "report.txt", list(0), list(1))
+        Dim d As Object = If(list(0).Name = "sub", list(0), list(1))
+        Assert.Equal("-"c, f.IsADir)
+        Assert.Equal("rw-r--r--", f.Attrib)
+        Assert.Equal("0", f.Owner)
+        Assert.Equal("0", f.Group)
+        Assert.Equal(1234L, f.Lenght)
+        Assert.Equal("Mar", f.Month)
+        Assert.Equal("05", f.Day)
+        Assert.Equal("2020", f.Year)
+        Assert.Equal("XX:XX", f.Time)
+        Assert.Equal(".txt", f.Extension)
+        Assert.Equal("d"c, d.IsADir)
+        Assert.Equal("sub", d.Name)
+        Assert.Equal("", d.Extension)
+        Assert.Equal(CStr(Now.Year), d.Year)
+        Assert.Matches("^\d\d:\d\d$", CStr(d.Time))
+    End Sub
+
+    <Theory, InlineData("TorviNex"), InlineData("MeldaBex")>
+    Public Sub DownloadFile(ByVal part As String)
+        Dim dir As String = FtpServer.Folder(part & "-get")
+        Dim data As Byte() = Bytes(10000)
+        File.WriteAllBytes(FtpServer.Local(dir & "/data.bin"), data)
+        Dim target As String = Path.Combine(FtpServer.Base, part & "-data.bin")
+        Dim missing As String = Path.Combine(FtpServer.Base, part & "-missing.bin")
+        Dim bar As New ProgressBar()
+        Dim ftp As Object = Session(part)
+
+        Assert.True(ftp.FTP_GetFile(dir, "data.bin", target, bar, data.Length))
+        Assert.Equal(data, File.ReadAllBytes(target))
+        Assert.Equal(data.Length, bar.Maximum)
+        Assert.Equal(0, bar.Value)
+        ' The closing 226 was read, so the next command gets its own reply.
+        Assert.StartsWith("200", ftp.FTP_DoCommand("NOOP"))
+
+        Assert.False(ftp.FTP_GetFile(dir, "missing.bin", missing, Nothing, 0))
+        Assert.False(File.Exists(missing))
+        ftp.CloseConnection()
+    End Sub
+
+    <Theory, InlineData("TorviNex"), InlineData("MeldaBex")>
+    Public Sub UploadFile(ByVal part As String)
+        Dim dir As String = FtpServer.Folder(part & "-put")
+        Dim data As Byte() = Bytes(20000)
+        Dim source As String = Path.Combine(FtpServer.Base, part & "-up.bin")
+        File.WriteAllBytes(source, data)
+        Dim ftp As Object = Session(part)
+
+        Assert.True(ftp.FTP_PutFile(dir, "up.bin", source, Nothing, 0))
+        Assert.Equal(data, File.ReadAllBytes(FtpServer.Local(dir & "/up.bin")))
+        Assert.False(ftp.FTP_PutFile(dir & "/nowhere", "up.bin", source, Nothing, 0))
+        ftp.CloseConnection()
+    End Sub
+
+    <Theory, InlineData("TorviNex"), InlineData("MeldaBex")>
+    Public Sub DeleteFile(ByVal part As String)
+        Dim dir As String = FtpServer.Folder(part & "-dele")
+        File.WriteAllText(FtpServer.Local(dir & "/old.txt"), "old")
+        Dim ftp As Object = Session(part)
+
+        Assert.True(ftp.FTP_DeleteFile(dir, "old.txt"))
+        Assert.False(File.Exists(FtpServer.Local(dir & "/old.txt")))
+        Assert.False(ftp.FTP_DeleteFile(dir, "old.txt"))
+        ftp.CloseConnection()
+    End Sub
+
+    <Theory, InlineData("TorviNex"), InlineData("MeldaBex")>
+    Public Sub RenameFile(ByVal part As String)
+        Dim dir As String = FtpServer.Folder(part & "-ren")
+        File.WriteAllText(FtpServer.Local(dir & "/a.txt"), "content")
+        Dim ftp As Object = Session(part)
+
+        Assert.True(ftp.FTP_RenameFile(dir & "/", "a.txt", dir & "/", "b.txt"))
+        ftp.CloseConnection()
+        Assert.False(File.Exists(FtpServer.Local(dir & "/a.txt")))
+        Assert.Equal("content", File.ReadAllText(FtpServer.Local(dir & "/b.txt")))
+    End Sub
+
+    <Theory, InlineData("TorviNex"), InlineData("MeldaBex")>
+    Public Sub WorkWithFolders(ByVal part As String)
+        Dim dir As String = FtpServer.Folder(part & "-dirs")
+        Dim ftp As Object = Session(part)
+
+        Assert.True(ftp.FTP_MakeDirectory(dir, "made"))
+        Assert.True(Directory.Exists(FtpServer.Local(dir & "/made")))
+        Assert.True(ftp.FTP_Cwd(dir & "/made"))
+        Assert.True(ftp.FTP_RemoveDirectory(dir, "made"))
+        Assert.False(Directory.Exists(FtpServer.Local(dir & "/made")))
+        Assert.False(ftp.FTP_Cwd(dir & "/made"))
+        ftp.CloseConnection()
+    End Sub
+
+    <Theory, InlineData("TorviNex"), InlineData("MeldaBex")>
+    Public Sub EmptyFolder(ByVal part As String)
+        Dim dir As String = FtpServer.Folder(part & "-empty")
+        File.WriteAllText(FtpServer.Local(dir & "/one.txt"), "1")
+        File.WriteAllText(FtpServer.Local(dir & "/two.txt"), "2")
+        Directory.CreateDirectory(FtpServer.Local(dir & "/keep"))
+        Dim ftp As Object = Session(part)
+
+        Assert.True(ftp.FTP_DeleteAllFilesInDir(dir))
+        ftp.CloseConnection()
+        Assert.Equal({FtpServer.Local(dir & "/keep")}, Directory.GetFileSystemEntries(FtpServer.Local(dir)))
+    End Sub
+
+    <Theory, InlineData("TorviNex"), InlineData("MeldaBex")>
+    Public Sub RawCommandAndTimeout(ByVal part As String)
+        Dim ftp As Object = Session(part, timeout:=1)
+
+        Assert.StartsWith("200", ftp.FTP_DoCommand("NOOP"))
+        Assert.False(ftp.FTP_Error)
+        ' A blank command sends nothing and waits for a reply that never comes.
+        Assert.Equal("Error", ftp.FTP_DoCommand(""))
+        Assert.True(ftp.FTP_Error)
+        Assert.Equal("TIMEOUT", ftp.FTP_ErrorDescription)
+        ftp.CloseConnection()
+    End Sub
+
+    <Theory, InlineData("TorviNex", "PASS ****"), InlineData("MeldaBex", "PASS tester@example.com")>
+    Public Sub KeepLog(ByVal part As String, ByVal passLine As String)
+        Dim log As String = LogPath(part)
+        Dim ftp As Object = Session(part, log)
+
+        Dim text As String = ftp.ReadLogFile()
+        Assert.Contains("Sended:   USER anonymous", text)
+        Assert.Contains("Received:   331", text)
+        Assert.Contains("Sended:   " & passLine, text)
+        Assert.Equal(passLine = "PASS ****", Not text.Contains("tester@example.com"))
+        ftp.WriteLogFile("9.1", "written at Fatal", Lvl(part, "Fatal"))
+        ftp.WriteLogFile("9.2", "dropped at Junk", Lvl(part, "Junk"))
+        text = ftp.ReadLogFile()
+        Assert.Contains("written at Fatal", text)
+        Assert.DoesNotContain("dropped at Junk", text)
+
+        ftp.FTP_MaxLogDimensionKB = 1
+        Assert.Equal(1000, ftp.FTP_MaxLogDimensionKB)
+        ftp.WriteLogFile("9.3", New String("x"c, 1200), Lvl(part, "Fatal"))
+        Assert.False(File.Exists(log))
+        Assert.Contains(New String("x"c, 1200), File.ReadAllText(Path.ChangeExtension(log, ".old")))
+        ftp.CloseConnection()
+    End Sub
+End Class
