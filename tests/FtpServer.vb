@@ -1,5 +1,7 @@
 Imports System.IO
+Imports System.Net
 Imports System.Net.Sockets
+Imports System.Text
 Imports Xunit
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
@@ -58,6 +60,63 @@ Public Class FtpServer
         Directory.Delete(Base, True)
     End Sub
 End Class
+
+''' <summary>
+''' A scripted server for the replies vsftpd never gives. It sends Replies(0) on connect and the next one
+''' for each command line, then shuts its side. A "|" in a reply or in Data is a pause of Pause ms; "{0}"
+''' in a reply names its passive port, which sends Data, shuts its side and reads until the client closes.
+''' </summary>
+Public Module FakeFtp
+    Public Function Start(ByVal pause As Integer, ByVal data As String, ByVal ParamArray replies() As String) As Integer
+        Dim control As New TcpListener(IPAddress.Loopback, 0), passive As New TcpListener(IPAddress.Loopback, 0)
+        control.Start()
+        passive.Start()
+        Dim p As Integer = CType(passive.LocalEndpoint, IPEndPoint).Port
+        Dim send = Sub(s As Socket, text As String)
+                       Dim parts As String() = text.Split("|"c)
+                       For i As Integer = 0 To parts.Length - 1
+                           If i > 0 Then Threading.Thread.Sleep(pause)
+                           s.Send(Encoding.ASCII.GetBytes(parts(i)))
+                       Next
+                   End Sub
+        Background(Sub()
+                       Using c As Socket = control.AcceptSocket(), r As New StreamReader(New NetworkStream(c))
+                           For i As Integer = 0 To replies.Length - 1
+                               If i > 0 Then r.ReadLine()
+                               send(c, String.Format(replies(i), "127,0,0,1," & (p \ 256) & "," & (p Mod 256)) & vbCrLf)
+                           Next
+                           c.Shutdown(SocketShutdown.Send)
+                           r.ReadLine()
+                       End Using
+                       control.Stop()
+                   End Sub)
+        If data IsNot Nothing Then
+            Background(Sub()
+                           Using s As Socket = passive.AcceptSocket()
+                               send(s, data)
+                               s.Shutdown(SocketShutdown.Send)
+                               While s.Receive(New Byte(4095) {}) > 0
+                               End While
+                           End Using
+                           passive.Stop()
+                       End Sub)
+        End If
+        Return CType(control.LocalEndpoint, IPEndPoint).Port
+    End Function
+
+    Private Sub Background(ByVal work As Threading.ThreadStart)
+        Dim t As New Threading.Thread(work)
+        t.IsBackground = True
+        t.Start()
+    End Sub
+
+    ''' <summary>Runs a call of the library and fails the test if it has not ended within 20 s.</summary>
+    Public Function Within(ByVal work As Func(Of Object)) As Object
+        Dim t As Task(Of Object) = Task.Run(work)
+        Assert.True(t.Wait(20000), "no answer within 20 s")
+        Return t.Result
+    End Function
+End Module
 
 <CollectionDefinition("ftp")>
 Public Class FtpCollection

@@ -17,6 +17,18 @@ Public Class JobTests
         Assert.True(ftp.FTP_LogicalConnect("anonymous", "tester@example.com"))
         Assert.True(ftp.Autenticated)
         Assert.True(ftp.CloseConnection())
+
+        ' Connecting again waits for a late greeting, so USER gets its own 331.
+        Assert.True(ftp.Connect("127.0.0.1", FakeFtp.Start(2000, Nothing, "|220 Ready", "331 Password", "230 In", "257 ""/"" is current", "215 UNIX Type: L8")))
+        Assert.True(Within(Function() ftp.FTP_LogicalConnect("anonymous", "x")))
+
+        ' A session that waits for a slow reply is not woken by another session's replies.
+        Dim slow As Object = Make(part, "CustomFtp", LogPath(part), 100, Lvl(part, "Messages"))
+        slow.FTP_StartCommInit(5, 1, 1, 0, 0)
+        Assert.True(slow.Connect("127.0.0.1", FakeFtp.Start(3000, Nothing, "220 Ready", "|200 Slow")))
+        Dim reply As Task(Of Object) = Task.Run(Function() slow.FTP_DoCommand("NOOP"))
+        Assert.True(Session(part).CloseConnection())
+        Assert.StartsWith("200 Slow", CStr(reply.Result))
     End Sub
 
     <Theory, InlineData("TorviNex"), InlineData("MeldaBex")>
@@ -33,6 +45,25 @@ Public Class JobTests
         Dim closedPort As Integer = CType(free.LocalEndpoint, IPEndPoint).Port
         free.Stop()
         Assert.False(ftp.Connect("127.0.0.1", closedPort))
+
+        ' A server whose accept queue is full takes the handshake only at the SYN sent again after
+        ' 3 s; Connect waits for it rather than closing it and starting over.
+        Dim busy As New TcpListener(IPAddress.Loopback, 0)
+        busy.Start(0)
+        Dim filler As New TcpClient("127.0.0.1", CType(busy.LocalEndpoint, IPEndPoint).Port)
+        Task.Run(Sub()
+                     Threading.Thread.Sleep(2700)
+                     busy.AcceptSocket().Close()
+                     busy.AcceptSocket().Send(Text.Encoding.ASCII.GetBytes("220 Ready" & vbCrLf))
+                 End Sub)
+        Assert.True(ftp.Connect("127.0.0.1", CType(busy.LocalEndpoint, IPEndPoint).Port))
+        busy.Stop()
+
+        ' A PWD refused with no quoted path makes the login False, not an exception.
+        ftp = Make(part, "CustomFtp", LogPath(part), 100, Lvl(part, "Messages"))
+        ftp.FTP_StartCommInit(5, 1, 1, 0, 0)
+        Assert.True(ftp.Connect("127.0.0.1", FakeFtp.Start(0, Nothing, "220 Ready", "331 Password", "230 In", "550 No directory", "215 UNIX Type: L8")))
+        Assert.False(Within(Function() ftp.FTP_LogicalConnect("anonymous", "x")))
     End Sub
 
     <Theory, InlineData("TorviNex"), InlineData("MeldaBex")>
@@ -165,6 +196,20 @@ Public Class JobTests
         Assert.True(ftp.FTP_Error)
         Assert.Equal("TIMEOUT", ftp.FTP_ErrorDescription)
         ftp.CloseConnection()
+
+        ' A reply in two pieces is read whole; a server that closes gives "Error", not a hang.
+        ftp = Make(part, "CustomFtp", LogPath(part), 100, Lvl(part, "Messages"))
+        ftp.FTP_StartCommInit(5, 1, 1, 0, 0)
+        Assert.True(ftp.Connect("127.0.0.1", FakeFtp.Start(700, Nothing, "220 Ready", "200 N|OOP ok")))
+        Assert.StartsWith("200 NOOP ok", CStr(Within(Function() ftp.FTP_DoCommand("NOOP"))))
+        Assert.Equal("Error", Within(Function() ftp.FTP_DoCommand("NOOP")))
+
+        ' A reply later than Timeout is dropped, not taken as the next command's.
+        ftp = Make(part, "CustomFtp", LogPath(part), 100, Lvl(part, "Messages"))
+        ftp.FTP_StartCommInit(1, 1, 1, 0, 0)
+        Assert.True(ftp.Connect("127.0.0.1", FakeFtp.Start(1500, Nothing, "220 Ready", "|200 Late", "200 Second")))
+        Assert.Equal("Error", ftp.FTP_DoCommand("NOOP"))
+        Assert.StartsWith("200 Second", CStr(Within(Function() ftp.FTP_DoCommand("NOOP"))))
     End Sub
 
     <Theory, InlineData("TorviNex", "PASS ****"), InlineData("MeldaBex", "PASS tester@example.com")>

@@ -575,12 +575,13 @@ Public Class CustomFtp
     End Function
     ''' <summary>
     ''' Returns the text between the first and the last double quote, for example "/pub" from 257
-    ''' "/pub" is current directory.
+    ''' "/pub" is current directory, or Nothing when the reply holds no such pair.
     ''' </summary>
     Private Function PrendiDir(ByVal sData As String, ByVal Delimitatore As String) As String
         Dim ii, ff As Integer
         ii = sData.IndexOf(Chr(34))
         ff = sData.LastIndexOf(Chr(34))
+        If ff <= ii Then Return Nothing
         sData = sData.Substring(ii + 1, ff - (ii + 1))
         Return sData
     End Function

@@ -1,15 +1,20 @@
 Imports System.Threading
 
 ''' <summary>
-''' Sends one command and blocks until its full reply arrives. The wait handles are Shared, so every
-''' instance in the process uses the same two signals.
+''' Sends one command and blocks until its full reply arrives. Each instance has its own two signals,
+''' so sessions at once do not disturb each other.
 ''' </summary>
 Public Class FtpCommand
 
     Inherits ZSocket
 
-    Private Shared sendDone As New ManualResetEvent(False)
-    Private Shared receiveDone As New ManualResetEvent(False)
+    Private sendDone As New ManualResetEvent(False)
+    Private receiveDone As New ManualResetEvent(False)
+    ''' <summary>
+    ''' True from BeginReceive until its callback runs; a read still pending after a timeout waits
+    ''' for that command's late reply.
+    ''' </summary>
+    Private _receivePending As Boolean
     Private _sDataArrived As String = String.Empty
     ''' <summary>
     ''' The upper bound is 1024, so the buffer holds 1025 bytes.
@@ -54,6 +59,7 @@ Public Class FtpCommand
             m_log.WriteLog("1.1", "CONNECTION REFUSED: " & address, Level.Messages)
         End If
         If bConnection Then
+            receiveDone.Reset()
             Receive()
             receiveDone.WaitOne()
         End If
@@ -66,8 +72,10 @@ Public Class FtpCommand
     ''' </summary>
     Private Sub Receive()
         Try
+            _receivePending = True
             _socket.BeginReceive(_readBuffer, 0, _readBuffer.Length, 0, New AsyncCallback(AddressOf Me.ReceiveCallback), Nothing)
         Catch ex As Exception
+            _receivePending = False
             ErrorDescrition = Err.Number & " " & ex.ToString
             receiveDone.Set()
         End Try
@@ -83,6 +91,7 @@ Public Class FtpCommand
     ''' read.
     ''' </summary>
     Private Sub ReceiveCallback(ByVal ar As IAsyncResult)
+        _receivePending = False
         GError = False
         ErrorDescrition = ""
         Try
@@ -127,17 +136,20 @@ Public Class FtpCommand
                     _sDataArrived = ""
                     Threading.Thread.Sleep(100)
                     receiveDone.Set() 'dico che ho finito...
-                ElseIf indexTerminator <> -1 Then
+                ElseIf Lunghezza > 0 Then
                     'Il messaggio non è completo...
                     'Aspetto solamente che arrivino gli altri dati...
-                    If bolMore Then
-                        ' More lines are pending, so the chunk is kept and another read starts
-                        ' without releasing receiveDone.
+                    If bolMore OrElse indexTerminator = -1 Then
+                        ' More lines are pending, or the line has not ended, so the chunk is kept
+                        ' and another read starts without releasing receiveDone.
                         strTemp = Network.GetString(tempData)
                         strTemp = FtpTransferCmd.PulisciStringa(strTemp)
                         _sDataArrived &= strTemp
                         Receive()
                     End If
+                Else
+                    ' Zero bytes: the server closed the connection, so no reply will come.
+                    receiveDone.Set()
                 End If
             Catch ex As Exception
                 ErrorDescrition = Err.Number & " " & ex.ToString
@@ -187,6 +199,13 @@ Public Class FtpCommand
         ' Stop the timer, reset both signals and clear the old reply first, so a stale signal or
         ' reply is not mistaken for this command's.
         TimeoutTimer.Change(System.Threading.Timeout.Infinite, System.Threading.Timeout.Infinite)
+        ' A read still pending was left by a command that timed out. It gets Timeout more for that
+        ' command's late reply, which is then dropped below.
+        If _receivePending Then
+            receiveDone.Reset()
+            TimeoutTimer.Change(Timeout, Timeout)
+            receiveDone.WaitOne()
+        End If
         receiveDone.Reset()
         sendDone.Reset()
         m_dataReceive = Nothing
@@ -206,7 +225,8 @@ Public Class FtpCommand
         receiveDone.Reset()
         sendDone.Reset()
 
-        Receive()
+        ' A read that is still pending takes this reply; a second one would share its buffer.
+        If _receivePending Then TimeoutTimer.Change(Timeout, Timeout) Else Receive()
         receiveDone.WaitOne()
 
         Threading.Thread.Sleep(50)

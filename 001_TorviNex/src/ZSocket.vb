@@ -15,7 +15,7 @@ Public MustInherit Class ZSocket
     Private m_RetryDeelay As Integer
 
     Private ArrivoDaConnect As Boolean = False
-    Private Shared connectDone As New ManualResetEvent(False)
+    Private connectDone As New ManualResetEvent(False)
 
     ''' <summary>
     ''' True only when a socket exists, reports connected, and a 10-microsecond poll shows no
@@ -127,7 +127,7 @@ Public MustInherit Class ZSocket
     End Function
 
     ''' <summary>
-    ''' Every exception is swallowed, so a failure shows only as Connected being False. Values that
+    ''' An exception is kept in GError and ErrorDescrition, and Connected stays False. Values that
     ''' pass IsNumeric are parsed as address literals; anything else takes the first DNS address.
     ''' </summary>
     Private Sub ConnectMe(ByVal address As String, ByVal port As Integer)
@@ -148,12 +148,13 @@ Public MustInherit Class ZSocket
             _socket = New Socket(AddressFamily.InterNetwork, _
                 SocketType.Stream, ProtocolType.Tcp)
 
+            connectDone.Reset()
             _socket.BeginConnect(ep, _
                 New AsyncCallback(AddressOf Me.ConnectCallback), Nothing)
 
-            ' BeginConnect returns at once. These pauses give the connect time to finish before
-            ' the option is set and before Connect checks Connected.
-            Threading.Thread.Sleep(500)
+            ' BeginConnect returns at once. The handshake gets up to Timeout to finish before the
+            ' option is set, and the pause below before Connect checks Connected.
+            connectDone.WaitOne(Timeout)
             Dim _
            lngrLinger As LingerOption = New LingerOption(True, LingerTime)
 
@@ -164,6 +165,8 @@ Public MustInherit Class ZSocket
 
             Threading.Thread.Sleep(500)
         Catch ex As Exception
+            GError = True
+            ErrorDescrition = Err.Number & " " & ex.ToString
         End Try
 
     End Sub
@@ -179,7 +182,8 @@ Public MustInherit Class ZSocket
         While Not Connected AndAlso iRetries <= MaxRetries
             iRetries += 1
             Threading.Thread.Sleep(RetryDeelay * 1000)
-            ConnectMe(address, port)
+            ' A slow attempt may have connected during the delay; a new one would close it.
+            If Not Connected Then ConnectMe(address, port)
             Threading.Thread.Sleep(50)
         End While
         Threading.Thread.Sleep(50)
@@ -188,7 +192,7 @@ Public MustInherit Class ZSocket
 
     ''' <summary>
     ''' A failed connect is only written to the console. Connected stays False and the retry loop
-    ''' decides what happens next.
+    ''' decides what happens next; either way the wait in ConnectMe ends.
     ''' </summary>
     Private Sub ConnectCallback(ByVal ar As IAsyncResult)
         Try
@@ -196,6 +200,7 @@ Public MustInherit Class ZSocket
             connectDone.Set() 'intende che ho finito...
         Catch e As Exception
             Console.WriteLine(e.ToString())
+            connectDone.Set()
         End Try
     End Sub
 

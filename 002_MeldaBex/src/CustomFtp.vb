@@ -817,11 +817,12 @@ Public Class CustomFtp
 
     ''' <summary>
     ''' This returns the text between the first and last double quote, so a doubled inner quote
-    ''' stays doubled, e.g. 257 "/a""b" → /a""b.
+    ''' stays doubled, e.g. 257 "/a""b" → /a""b. A reply without such a pair gives Nothing.
     ''' </summary>
     Private Function PrendiDir(ByVal sData As String, ByVal Delimitatore As String) As String
         Dim iIndex As Integer = sData.IndexOf(Chr(34))
         Dim iIndex2 As Integer = sData.LastIndexOf(Chr(34))
+        If iIndex2 <= iIndex Then Return Nothing
         sData = sData.Substring(iIndex + 1, iIndex2 - (iIndex + 1))
         Return sData
     End Function

@@ -45,6 +45,7 @@ Public Class FtpCommand
         If connesso = True Then
             ' Reads the server's greeting so the first DoCommand gets its own reply and not the
             ' greeting.
+            receiveDone.Reset()
             Receive()
             receiveDone.WaitOne()
         End If
@@ -54,10 +55,17 @@ Public Class FtpCommand
 
 
     Private _sDataArrived As String = ""
+    ''' <summary>
+    ''' True from BeginReceive until its callback runs; a read still pending after a timeout waits
+    ''' for that command's late reply.
+    ''' </summary>
+    Private _receivePending As Boolean
     Private Sub Receive()
         Try
+            _receivePending = True
             _socket.BeginReceive(_readBuffer, 0, _readBuffer.Length, SocketFlags.None, New AsyncCallback(AddressOf ReceiveCallback), Nothing)
         Catch sockex As Exception
+            _receivePending = False
             ErrorDescrition = Err.Number & " " & sockex.ToString
             receiveDone.Set()
         End Try
@@ -76,6 +84,7 @@ Public Class FtpCommand
 
     Private Sub ReceiveCallback(ByVal ar As IAsyncResult)
         ' Read data from the remote device.
+        _receivePending = False
         GError = False
         ErrorDescrition = ""
         Try
@@ -124,10 +133,14 @@ Public Class FtpCommand
                     _sDataArrived = ""
                     Thread.Sleep(100)
                     receiveDone.Set()
-                ElseIf Not (TerminatorPosition = -1 OrElse CodaAcapo = False) Then
+                ElseIf BytesRead > 0 Then
+                    ' A continuation line follows, or the line has not ended yet: keep the chunk.
                     Str = FtpTransferCmd.PulisciStringa(Network.GetString(DataArrived))
                     _sDataArrived &= Str
                     Receive()
+                Else
+                    ' Zero bytes: the server closed the connection, so no reply will come.
+                    receiveDone.Set()
                 End If
             Catch sockex As Exception
                 ErrorDescrition = Err.Number & " " & sockex.ToString
@@ -173,10 +186,10 @@ Public Class FtpCommand
     End Sub
 
     ''' <summary>
-    ''' Shared by all instances, so two FtpCommand objects signal each other's waits.
+    ''' Each instance has its own, so two FtpCommand objects do not signal each other's waits.
     ''' </summary>
-    Private Shared sendDone As New ManualResetEvent(False)
-    Private Shared receiveDone As New ManualResetEvent(False)
+    Private sendDone As New ManualResetEvent(False)
+    Private receiveDone As New ManualResetEvent(False)
 
 
 
@@ -187,6 +200,13 @@ Public Class FtpCommand
     Public Function DoCommand(ByVal Comando As String) As String
 
         TimeoutTimer.Change(Threading.Timeout.Infinite, Threading.Timeout.Infinite)
+        ' A read still pending was left by a command that timed out. It gets Timeout more for that
+        ' command's late reply, which is then dropped below.
+        If _receivePending Then
+            receiveDone.Reset()
+            TimeoutTimer.Change(Timeout, Timeout)
+            receiveDone.WaitOne()
+        End If
         receiveDone.Reset()
         sendDone.Reset()
         m_dataReceive = Nothing
@@ -202,7 +222,8 @@ Public Class FtpCommand
         ' early.
         receiveDone.Reset()
         sendDone.Reset()
-        Receive()
+        ' A read that is still pending takes this reply; a second one would share its buffer.
+        If _receivePending Then TimeoutTimer.Change(Timeout, Timeout) Else Receive()
         receiveDone.WaitOne()
         Thread.Sleep(50)
         m_log.WriteLog("2.1", "Received:   " & FtpTransferCmd.ClearNonValidValue(m_dataReceive), Level.Messages, "")

@@ -81,7 +81,6 @@ Public MustInherit Class ZSocket
         Try
             _socket.Close()
             _socket = Nothing
-            ' connectDone is Shared, so this reset applies to every instance.
             connectDone.Reset()
         Catch
         End Try
@@ -92,8 +91,8 @@ Public MustInherit Class ZSocket
 
         'If the socket is connected, it is disconnected
         Try
-            ' Any failure in this block, such as DNS or parse errors, is swallowed. Connect only
-            ' learns of it through Connected and then retries.
+            ' A failure in this block, such as a DNS or parse error, is kept in GError and
+            ' ErrorDescrition. Connect learns of it through Connected and then retries.
             Disconnect()
             'Locad ip for the address
             Dim adr As IPAddress
@@ -112,11 +111,12 @@ Public MustInherit Class ZSocket
             _socket = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
 
             ' Connect to the remote endpoint.
+            connectDone.Reset()
             _socket.BeginConnect(remoteEP, New AsyncCallback(AddressOf ConnectCallback), Nothing)
 
-            ' BeginConnect returns at once. The pause gives the connect time to finish before the
+            ' BeginConnect returns at once. The handshake gets up to Timeout to finish before the
             ' linger option is set on the socket.
-            Thread.Sleep(500)
+            connectDone.WaitOne(Timeout)
 
             'Setting the linger time (waits before closing the socket for sending the remaining datas)
             Dim lo As New LingerOption(True, LingerTime)
@@ -124,8 +124,9 @@ Public MustInherit Class ZSocket
             ' LingerOption takes seconds.
             _socket.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.Linger, lo)
             Thread.Sleep(500)
-        Catch
-
+        Catch ex As Exception
+            GError = True
+            ErrorDescrition = Err.Number & " " & ex.ToString
         End Try
     End Sub
     Property GError() As Boolean
@@ -161,8 +162,8 @@ Public MustInherit Class ZSocket
             'Sleep thread for the number of seconds specified in RetryDelay
             Thread.Sleep(RetryDeelay * 1000)
 
-            'Try to connect again (e.g. non blocking)
-            ConnectMe(address, port)
+            'Try to connect again (e.g. non blocking), unless the slow attempt connected meanwhile
+            If Connected = False Then ConnectMe(address, port)
             Thread.Sleep(50)
         Loop
 
@@ -170,9 +171,10 @@ Public MustInherit Class ZSocket
         Thread.Sleep(50)
         Return Connected
     End Function
-    Private Shared connectDone As New ManualResetEvent(False)
+    Private connectDone As New ManualResetEvent(False)
     ''' <summary>
     ''' Connect failures are only printed to the console. The caller sees them as Connected = False.
+    ''' Either way the wait in ConnectMe ends.
     ''' </summary>
     Private Sub ConnectCallback(ByVal ar As IAsyncResult)
         ' Complete the connection.
@@ -181,6 +183,7 @@ Public MustInherit Class ZSocket
             connectDone.Set()
         Catch e As Exception
             Console.WriteLine(e.ToString)
+            connectDone.Set()
         End Try
     End Sub
 End Class
