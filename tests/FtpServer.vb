@@ -23,7 +23,7 @@ Public Class FtpServer
         Directory.CreateDirectory(Path.Combine(Base, "empty"))
         Run("chown", "ftp " & Pub)
         Dim conf As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "vsftpd.conf")
-        Server = Process.Start("vsftpd", String.Format("{0} -oanon_root={1} -osecure_chroot_dir={2} -olisten_port={3}",
+        Server = Process.Start("vsftpd", String.Format("{0} -oanon_root={1} -osecure_chroot_dir={2} -olisten_port={3} -odeny_file={{*.held}}",
                                                        conf, Path.Combine(Base, "root"), Path.Combine(Base, "empty"), Port))
         For i As Integer = 1 To 50
             Try

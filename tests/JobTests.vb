@@ -72,15 +72,28 @@ Public Class JobTests
         File.WriteAllBytes(FtpServer.Local(dir & "/report.txt"), Bytes(1234))
         File.SetLastWriteTimeUtc(FtpServer.Local(dir & "/report.txt"), New Date(2020, 3, 5, 12, 0, 0))
         Directory.CreateDirectory(FtpServer.Local(dir & "/sub"))
+        File.WriteAllText(FtpServer.Local(dir & "/my notes.txt"), "notes")
         Dim ftp As Object = Session(part)
         Dim list As Object = Make(part, "FTPListaFile")
         Assert.True(ftp.FTP_Cwd(dir))
-        Assert.True(ftp.FTP_List(list))
+        ' A culture whose calendar cannot read the listing's English dates.
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("ar-SA")
+        Try
+            Assert.True(ftp.FTP_List(list))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
         ftp.CloseConnection()
 
-        Assert.Equal(2, list.Count())
-        Dim f As Object = If(list(0).Name = "report.txt", list(0), list(1))
-        Dim d As Object = If(list(0).Name = "sub", list(0), list(1))
+        Dim byName As New Dictionary(Of String, Object)
+        For i As Integer = 0 To list.Count() - 1
+            byName(list(i).Name) = list(i)
+        Next
+        Assert.Equal(3, list.Count())
+        Assert.Equal(5L, byName("my notes.txt").Lenght)
+        Dim f As Object = byName("report.txt")
+        Dim d As Object = byName("sub")
         Assert.Equal("-"c, f.IsADir)
         Assert.Equal("rw-r--r--", f.Attrib)
         Assert.Equal("0", f.Owner)
@@ -96,6 +109,17 @@ Public Class JobTests
         Assert.Equal("", d.Extension)
         Assert.Equal(CStr(Now.Year), d.Year)
         Assert.Matches("^\d\d:\d\d$", CStr(d.Time))
+
+        ' A listing in two pieces is read once each; a listing that the server aborts fails.
+        Dim line As String = "-rw-r--r--    1 0        0               1 Mar 05  2020 "
+        ftp = Make(part, "CustomFtp", LogPath(part), 100, Lvl(part, "Messages"))
+        ftp.FTP_StartCommInit(5, 1, 1, 0, 0)
+        Assert.True(ftp.Connect("127.0.0.1", FakeFtp.Start(2500, line & "a.txt" & vbCrLf & "|" & line & "b.txt" & vbCrLf,
+            "220 Ready", "200 Type", "227 Entering Passive Mode ({0})", "150 Here" & vbCrLf & "|426 Aborted")))
+        list = Make(part, "FTPListaFile")
+        Assert.False(Within(Function() ftp.FTP_List(list)))
+        Assert.Equal(2, list.Count())
+        Assert.Equal("b.txt", list(1).Name)
     End Sub
 
     <Theory, InlineData("TorviNex"), InlineData("MeldaBex")>
@@ -118,6 +142,20 @@ Public Class JobTests
         Assert.False(ftp.FTP_GetFile(dir, "missing.bin", missing, Nothing, 0))
         Assert.False(File.Exists(missing))
         ftp.CloseConnection()
+
+        ' A data connection that stalls past Timeout fails the download.
+        ftp = Make(part, "CustomFtp", LogPath(part), 100, Lvl(part, "Messages"))
+        ftp.FTP_StartCommInit(1, 1, 1, 0, 0)
+        Assert.True(ftp.Connect("127.0.0.1", FakeFtp.Start(4000, New String("a"c, 100) & "|" & New String("b"c, 100),
+            "220 Ready", "250 Ok", "200 Binary", "227 Entering Passive Mode ({0})", "150 Sending" & vbCrLf & "|226 Done")))
+        Assert.False(Within(Function() ftp.FTP_GetFile("/x", "data.bin", target, Nothing, 0)))
+
+        ' A download that the server aborts (426) fails.
+        ftp = Make(part, "CustomFtp", LogPath(part), 100, Lvl(part, "Messages"))
+        ftp.FTP_StartCommInit(5, 1, 1, 0, 0)
+        Assert.True(ftp.Connect("127.0.0.1", FakeFtp.Start(500, "part of it", "220 Ready", "250 Ok", "200 Binary",
+            "227 Entering Passive Mode ({0})", "150 Sending" & vbCrLf & "|426 Aborted")))
+        Assert.False(Within(Function() ftp.FTP_GetFile("/x", "data.bin", target, Nothing, 0)))
     End Sub
 
     <Theory, InlineData("TorviNex"), InlineData("MeldaBex")>
@@ -132,6 +170,13 @@ Public Class JobTests
         Assert.Equal(data, File.ReadAllBytes(FtpServer.Local(dir & "/up.bin")))
         Assert.False(ftp.FTP_PutFile(dir & "/nowhere", "up.bin", source, Nothing, 0))
         ftp.CloseConnection()
+
+        ' An upload that the server fails after the data (451) fails.
+        ftp = Make(part, "CustomFtp", LogPath(part), 100, Lvl(part, "Messages"))
+        ftp.FTP_StartCommInit(5, 1, 1, 0, 0)
+        Assert.True(ftp.Connect("127.0.0.1", FakeFtp.Start(500, "", "220 Ready", "250 Ok", "200 Binary",
+            "227 Entering Passive Mode ({0})", "150 Ok" & vbCrLf & "|451 Failure writing")))
+        Assert.False(Within(Function() ftp.FTP_PutFile("/x", "up.bin", source, Nothing, 0)))
     End Sub
 
     <Theory, InlineData("TorviNex"), InlineData("MeldaBex")>
@@ -181,8 +226,15 @@ Public Class JobTests
         Dim ftp As Object = Session(part)
 
         Assert.True(ftp.FTP_DeleteAllFilesInDir(dir))
-        ftp.CloseConnection()
         Assert.Equal({FtpServer.Local(dir & "/keep")}, Directory.GetFileSystemEntries(FtpServer.Local(dir)))
+
+        ' The server denies *.held (tests/FtpServer.vb): one failed delete fails the whole, the rest go.
+        File.WriteAllText(FtpServer.Local(dir & "/a.held"), "1")
+        File.WriteAllText(FtpServer.Local(dir & "/b.txt"), "2")
+        Assert.False(ftp.FTP_DeleteAllFilesInDir(dir))
+        ftp.CloseConnection()
+        Assert.True(File.Exists(FtpServer.Local(dir & "/a.held")))
+        Assert.False(File.Exists(FtpServer.Local(dir & "/b.txt")))
     End Sub
 
     <Theory, InlineData("TorviNex"), InlineData("MeldaBex")>

@@ -234,8 +234,12 @@ Public Class CustomFtp
         End If
         sTuttiIfile = FtpData.GetList
 
-        ' Sent after the data connection has closed. Its reply is not checked.
+        ' Sent after the data connection has closed. A reply other than 226 or 250 means the
+        ' transfer was cut short.
         Risposta = FtpCommand.DoCommand("")
+        If ResponceControls(Risposta, "226,250") = False Then
+            Corretto = False
+        End If
         Ok = SetFilesItems(sTuttiIfile, ListaFile)
 
         Return Corretto
@@ -263,7 +267,6 @@ Public Class CustomFtp
     ''' Windows NT listings add no entries.
     ''' </summary>
     Private Function SetFilesItems(ByVal sTuttiIfile() As String, ByVal ListaFile As FTPListaFile) As Boolean
-        Corretto = True
         Dim Data As String
         Dim cs() As Char = {Chr(10), Chr(0), " "c}
 
@@ -291,8 +294,11 @@ Public Class CustomFtp
                         '2 Link attrib
                         '3 Owner(username)Group(10excpetdir) Lenght Month Day Year/Time filename
                         '10 16 5 4  2(forse ce ne sono di piu) 5 31
-                        Data = sString.Substring(sString.LastIndexOf(" "))
-                        sString = sString.Remove(sString.LastIndexOf(" "), sString.Length - sString.LastIndexOf(" "))
+                        ' The name is all that follows the eighth field, so it may hold spaces.
+                        Dim iName As Integer = Text.RegularExpressions.Regex.Match(sString, "^(\S+\s+){8}").Length - 1
+                        If iName < 0 Then iName = sString.LastIndexOf(" ")
+                        Data = sString.Substring(iName)
+                        sString = sString.Remove(iName, sString.Length - iName)
                         FFTP_File.Name = Data.TrimStart(ch3).TrimEnd(ch3)
                         sString = sString.TrimEnd(ch3)
                         If UCase(FFTP_File.IsADir) <> "D" Then
@@ -331,9 +337,10 @@ Public Class CustomFtp
 
 
                         ' A colon means the token is a time, for example "10:30", as listings show
-                        ' for recent files. The year is then taken from the local clock.
+                        ' for recent files. The year is then taken from the local clock, less one
+                        ' for a month after this one (Dec listed in January).
                         If sYear.LastIndexOf(":") > -1 Then
-                            FFTP_File.Year = Now.Year
+                            FFTP_File.Year = Now.Year - If("JanFebMarAprMayJunJulAugSepOctNovDec".IndexOf(FFTP_File.Month) \ 3 + 1 > Now.Month, 1, 0)
                             FFTP_File.Time = sYear
                         Else
                             FFTP_File.Year = sYear
@@ -344,6 +351,7 @@ Public Class CustomFtp
                         Dim DataTest As Date
                         On Error Resume Next
                         DataTest = CDate(FFTP_File.Day & "/" & FFTP_File.Month & "/" & FFTP_File.Year)
+                        On Error GoTo 0
 
                         ListaFile.Add(FFTP_File)
                     End If
@@ -400,6 +408,9 @@ Public Class CustomFtp
             Corretto = False
         End If
         Risposta = FtpCommand.DoCommand("")
+        If ResponceControls(Risposta, "226,250") = False Then
+            Corretto = False
+        End If
 
         If ProgressActive Then
             Progress.Value = 0
@@ -445,14 +456,18 @@ Public Class CustomFtp
                 Return False
             End If
             Risposta = FtpCommand.DoCommand("STOR " & theName)
-
+            ' A refused STOR returns before FtpData.PutFile sends anything.
             If ResponceControls(Risposta, "125,150") = False Then
                 Corretto = False
+                Return Corretto
             End If
             If FtpData.PutFile(PathDestinaz, Progress, ProgressActive) = False Then
                 Corretto = False
             End If
             Risposta = FtpCommand.DoCommand("")
+            If ResponceControls(Risposta, "226,250") = False Then
+                Corretto = False
+            End If
             If ProgressActive Then
                 Progress.Value = 0
                 Progress.Refresh()
@@ -546,7 +561,8 @@ Public Class CustomFtp
         If Corretto = False Then Return False
         For i As Integer = 0 To ListaFile.Count - 1
             If UCase(ListaFile.Item(i).IsADir) <> "D" Then
-                Ok = FTP_DeleteFile(theDir, ListaFile.Item(i).Name)
+                ' Corretto is read before FTP_DeleteFile resets it, so an earlier failure stays.
+                Ok = Corretto And FTP_DeleteFile(theDir, ListaFile.Item(i).Name)
                 If Ok = False Then
                     Corretto = False
                 End If

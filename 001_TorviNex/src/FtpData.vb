@@ -33,11 +33,11 @@ Public Class FtpData
     Private TimeoutTimer As Threading.Timer
 
     ' Thread signal.
-    Private Shared sendDone As New ManualResetEvent(False)
+    Private sendDone As New ManualResetEvent(False)
     ''' <summary>
-    ''' Shared, so these two signals are common to every FtpData instance.
+    ''' Each FtpData instance has its own two signals.
     ''' </summary>
-    Private Shared receiveDone As New ManualResetEvent(False)
+    Private receiveDone As New ManualResetEvent(False)
 
     ''' <summary>
     ''' Flags the timeout and sets both events so that any loop blocked in WaitOne is released, then
@@ -62,6 +62,7 @@ Public Class FtpData
             _socket.BeginReceive(_readBuffer, 0, _readBuffer.Length, 0, _
              AddressOf ReceiveCallback, Nothing)
         Catch ex As Exception
+            GError = True
             ErrorDescrition = Err.Number & " " & ex.ToString
             receiveDone.Set()
         End Try
@@ -87,11 +88,13 @@ Public Class FtpData
                 Dim Buffer() As Byte
                 Buffer = ResizeBuffer(_readBuffer, i - 1)
                 _BufferDataReceived = Buffer
-                receiveDone.Set()
+                ' Set before the waiter is released, so its loop sees the end.
                 If i = 0 Then
                     _EndOfFile = True
                 End If
+                receiveDone.Set()
             Catch ex As Exception
+                GError = True
                 ErrorDescrition = Err.Number & " " & ex.ToString
                 receiveDone.Set()
             End Try
@@ -133,8 +136,9 @@ Public Class FtpData
 
     ''' <summary>
     ''' The server marks the end of the file by closing the data connection, so chunks are written
-    ''' until a zero-byte read. FileMode.Create overwrites an existing destination. When
-    ''' ActivateProgress is True, Progress must not be Nothing.
+    ''' until a zero-byte read; a timeout or socket error ends the loop and the result is False.
+    ''' FileMode.Create overwrites an existing destination. When ActivateProgress is True, Progress
+    ''' must not be Nothing.
     ''' </summary>
     Public Function GetFile(ByVal PathDestinaz As String, Optional ByRef Progress As ProgressBar = Nothing, Optional ByVal ActivateProgress As Boolean = False) As Boolean
         TimeoutTimer.Change(Threading.Timeout.Infinite, Threading.Timeout.Infinite)
@@ -147,6 +151,7 @@ Public Class FtpData
                 Receive()
                 receiveDone.WaitOne()
                 receiveDone.Reset()
+                If GError Then Exit Do
                 Thread.Sleep(40)
 
                 BNwriter.Write(_BufferDataReceived)
@@ -162,13 +167,15 @@ Public Class FtpData
             BNwriter.Close()
             Disconnect()
             Thread.Sleep(40)
-            If Me.GError Then
+            If Me.GError OrElse Not _EndOfFile Then
                 Return False
             Else
                 TimeoutTimer.Change(Threading.Timeout.Infinite, Threading.Timeout.Infinite)
                 Return True
             End If
         Catch ex As Exception
+            If Not BNwriter Is Nothing Then BNwriter.Close()
+            Disconnect()
             Return False
         End Try
 
@@ -221,6 +228,8 @@ Public Class FtpData
                     Return True
                 End If
             Catch ex As Exception
+                If Not frd Is Nothing Then frd.Close()
+                Disconnect()
                 MessageBox.Show("ERROR")
                 Return False
             End Try
@@ -238,6 +247,7 @@ Public Class FtpData
         _EndOfFile = False
         Thread.Sleep(200)
         Do
+            receiveDone.Reset()
             Receive()
             receiveDone.WaitOne()
             If GError = True Then

@@ -385,9 +385,11 @@ Public Class CustomFtp
 
         'Aspetto terminazione della trasmissione ed pulisco il canale di comando
         Risposta = FtpCommand.DoCommand("")
+        If ResponceControls(Risposta, "226,250") = False Then Corretto = False
         ' The empty command above reads the transfer-complete reply so it is not taken as the
-        ' answer to the next command. A listing line that fails to parse throws out of FTP_List,
-        ' and entries added before it stay in ListaFile.
+        ' answer to the next command; another code means the listing was cut short. A listing
+        ' line that fails to parse throws out of FTP_List, and entries added before it stay in
+        ' ListaFile.
         SetFilesItems(sTutti_i_file, ListaFile)
         Return Corretto
 
@@ -430,7 +432,6 @@ Public Class CustomFtp
         Dim sTime As String
         Dim dtFILEdata As Date
 
-        Corretto = True
         iCount = 0
 
         Do Until iCount > sTuttiIfile.Length - 1
@@ -451,10 +452,12 @@ Public Class CustomFtp
                     ftpFile.Attrib = sReturn.Substring(1, 9).Trim
 
                     sTmpStr = sReturn.TrimEnd(Chr(10)).TrimEnd(Chr(13)).TrimEnd.TrimStart
-                    sTmpStr = sReturn.Substring(sReturn.LastIndexOf(" "))
-                    ' The name is cut at the last space, so a name containing spaces keeps only
-                    ' its final word.
-                    sReturn = sReturn.Remove(sReturn.LastIndexOf(" "), sReturn.Length - sReturn.LastIndexOf(" "))
+                    ' The name is all that follows the eighth field, so it may hold spaces; a line
+                    ' with fewer fields is cut at the last space.
+                    Dim iNome As Integer = Text.RegularExpressions.Regex.Match(sReturn, "^(\S+\s+){8}").Length - 1
+                    If iNome < 0 Then iNome = sReturn.LastIndexOf(" ")
+                    sTmpStr = sReturn.Substring(iNome)
+                    sReturn = sReturn.Remove(iNome, sReturn.Length - iNome)
 
                     ftpFile.Name = sTmpStr.TrimStart.TrimEnd
 
@@ -497,18 +500,19 @@ Public Class CustomFtp
                     sReturn = sReturn.TrimEnd
 
                     ' Recent entries show a time instead of a year. In that case the current year
-                    ' is assumed; otherwise the token is the year and Time becomes "XX:XX".
+                    ' is assumed, less one for a month after this one (Dec listed in January);
+                    ' otherwise the token is the year and Time becomes "XX:XX".
                     If sTime.LastIndexOf(":") > -1 Then
-                        ftpFile.Year = System.DateTime.Now.Year.ToString
+                        ftpFile.Year = (System.DateTime.Now.Year - If("JanFebMarAprMayJunJulAugSepOctNovDec".IndexOf(ftpFile.Month) \ 3 + 1 > System.DateTime.Now.Month, 1, 0)).ToString
                         ftpFile.Time = sTime
                     Else
                         ftpFile.Year = sTime
                         ftpFile.Time = "XX:XX"
                     End If
                     sDate = ftpFile.Day & "/" & ftpFile.Month & "/" & ftpFile.Year
-                    ' The text is parsed with the current culture, and a failure throws out of the
-                    ' listing.
-                    dtFILEdata = Convert.ToDateTime(sDate)
+                    ' The English month names are parsed with the invariant culture, and a failure
+                    ' throws out of the listing.
+                    dtFILEdata = Convert.ToDateTime(sDate, Globalization.CultureInfo.InvariantCulture)
 
                     ListaFile.Add(ftpFile)
                 End If
@@ -576,6 +580,7 @@ Public Class CustomFtp
 
         'Terminazione del processo di trasferimento e pulizia  del canale di comando
         Risposta = FtpCommand.DoCommand("")
+        If ResponceControls(Risposta, "226,250") = False Then Corretto = False
 
         If SenzBar = False Then
             Progress.Value = 0
@@ -641,13 +646,14 @@ Public Class CustomFtp
             Risposta = FtpCommand.DoCommand("STOR " & theName)
 
             'Risposte consentite in invio file..prima della fine file          
-            If ResponceControls(Risposta, "125,150") = False Then Corretto = False
+            If ResponceControls(Risposta, "125,150") = False Then Return False
 
             'Inserisco contenuto file in canale dati
             If FtpData.PutFile(PathDestinaz, Progress, ConBar) = False Then Corretto = False
 
             'Terminazione del processo di trasferimento e pulizia  del canale di comando
             Risposta = FtpCommand.DoCommand("")
+            If ResponceControls(Risposta, "226,250") = False Then Corretto = False
 
             ' The bar is reset whether or not the transfer succeeded. This line is reached only
             ' when no early return happened.
@@ -784,7 +790,8 @@ Public Class CustomFtp
         Indice = 0
         Do Until Indice > ListFils.Count - 1
             If UCase(ListFils(Indice).IsADir) <> "D"c Then
-                ReturnValue = FTP_DeleteFile(theDir, ListFils(Indice).Name)
+                ' Corretto is read before FTP_DeleteFile resets it, so an earlier failure stays.
+                ReturnValue = Corretto And FTP_DeleteFile(theDir, ListFils(Indice).Name)
                 If ReturnValue = False Then Corretto = False
             End If
             Indice += 1

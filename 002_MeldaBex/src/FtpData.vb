@@ -24,10 +24,10 @@ Public Class FtpData
     Private BNwriter As BinaryWriter
     Private frd As FileStream
     ''' <summary>
-    ''' These events are Shared, so every FtpData instance signals and waits on the same two events.
+    ''' Each FtpData instance signals and waits on its own two events.
     ''' </summary>
-    Private Shared ReadOnly sendDone As ManualResetEvent = New ManualResetEvent(False)
-    Private Shared ReadOnly receiveDone As ManualResetEvent = New ManualResetEvent(False)
+    Private ReadOnly sendDone As ManualResetEvent = New ManualResetEvent(False)
+    Private ReadOnly receiveDone As ManualResetEvent = New ManualResetEvent(False)
 
     Private TimeoutTimerDelegate As TimerCallback
     Private TimeoutTimer As System.Threading.Timer
@@ -69,6 +69,7 @@ Public Class FtpData
 
         Catch e As Exception
 
+            GError = True
             ErrorDescrition = Err.Number & " " & e.ToString()
             receiveDone.Set()
 
@@ -104,15 +105,16 @@ Public Class FtpData
                 TmpLen = _socket.EndReceive(ar)
                 _BufferDataReceived = FtpTransferCmd.ResizeBuffer(_readBuffer, TmpLen - 1)
 
-                receiveDone.Set()
-
                 ' EndReceive returns 0 once the remote side has closed the data connection, which
-                ' ends the GetFile and GetList loops.
+                ' ends the GetFile and GetList loops. It is set before the waiter is released.
                 If TmpLen = 0 Then
                     _EndOfFile = True
                 End If
 
+                receiveDone.Set()
+
             Catch e As Exception
+                GError = True
                 ErrorDescrition = Err.Number & " " & e.ToString()
                 receiveDone.Set()
             End Try
@@ -179,6 +181,8 @@ Public Class FtpData
                 ' Reset before the next Receive, so the next WaitOne blocks until new data or a
                 ' timeout.
                 receiveDone.Reset()
+                ' A timeout or socket error ends the download, which then fails.
+                If Gerror Then Exit Do
                 System.Threading.Thread.Sleep(40)
 
                 BNwriter.Write(_BufferDataReceived)
@@ -198,7 +202,7 @@ Public Class FtpData
 
             System.Threading.Thread.Sleep(40)
 
-            If Gerror Then
+            If Gerror OrElse _EndOfFile = False Then
                 Return False
             End If
 
@@ -208,6 +212,8 @@ Public Class FtpData
 
         Catch
 
+            If Not BNwriter Is Nothing Then BNwriter.Close()
+            Disconnect()
             Return False
 
         End Try
@@ -273,6 +279,8 @@ Public Class FtpData
                 System.Threading.Thread.Sleep(1000)
                 Return True
             Catch
+                If Not frd Is Nothing Then frd.Close()
+                Disconnect()
                 MessageBox.Show("ERROR")
                 Return False
             End Try
@@ -289,10 +297,11 @@ Public Class FtpData
 
         System.Threading.Thread.Sleep(200)
         Do
+            receiveDone.Reset()
             Receive()
             receiveDone.WaitOne()
 
-            ' GError is set by a timeout, and the listing stops there.
+            ' GError is set by a timeout or a socket error, and the listing stops there.
             If Gerror Then
                 Exit Do
             End If
