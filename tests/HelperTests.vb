@@ -61,6 +61,7 @@ Public Class HelperTests
         Assert.Equal("220", cmd.GetCode("220 Ready"))
         Assert.Equal("Ready", cmd.GetData("220 Ready"))
         Assert.Equal(" Ready", cmd.GetCommand("220 Ready"))
+        Assert.Equal("NOOP", cmd.GetCommand("NOOP"))
         Assert.Equal(" Ready", cmd.GetCommand(Encoding.ASCII.GetBytes("220 Ready")))
         Assert.Equal("CWD /pub", cmd.Concat("CWD", "/pub"))
         Assert.Equal("220 Hi  ", cmd.PulisciStringa("220 Hi" & vbCrLf))

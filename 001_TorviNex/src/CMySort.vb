@@ -36,10 +36,10 @@ Public Class CMySort
                 Return CType(y, FTPFile).Name.CompareTo(CType(x, FTPFile).Name)
 
             Case enuSortOrder.AttribDesc
-                Return CType(x, FTPFile).Attrib.CompareTo(CType(y, FTPFile).Attrib)
+                Return CType(y, FTPFile).Attrib.CompareTo(CType(x, FTPFile).Attrib)
 
             Case enuSortOrder.AttribAsc
-                Return CType(y, FTPFile).Attrib.CompareTo(CType(x, FTPFile).Attrib)
+                Return CType(x, FTPFile).Attrib.CompareTo(CType(y, FTPFile).Attrib)
 
             ' IsADir is a Char, so entries order by character code.
             Case enuSortOrder.DirAsc

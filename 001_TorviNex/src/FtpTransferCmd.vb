@@ -17,10 +17,12 @@ Public Class FtpTransferCmd
     End Function
 
     ''' <summary>
-    ''' Unlike GetData, the result keeps the leading space: "220 Ready" gives " Ready".
+    ''' Unlike GetData, the result keeps the leading space: "220 Ready" gives " Ready". With no space
+    ''' the whole string comes back, as from GetData.
     ''' </summary>
     Public Shared Function GetCommand(ByVal code As String) As String
         Dim i As Integer = code.IndexOf(" ")
+        If i = -1 Then Return code
         Return code.Substring(i)
     End Function
 

@@ -134,12 +134,11 @@ Public Class ZLog
     End Sub
 
     ''' <summary>
-    ''' "C:\logs\LogFTP.log" gives "C:\logs\LogFTP". A path with no dot makes Left throw.
+    ''' "C:\logs\LogFTP.log" gives "C:\logs\LogFTP". A file name with no dot comes back whole.
     ''' </summary>
     Private Function GetSubString(ByVal Path As String) As String
         'Prende tutta la stringa escludendo l'ultima estensione
-        Dim i As Integer = Path.LastIndexOf(".")
-        GetSubString = Left(Path, i)
+        GetSubString = System.IO.Path.ChangeExtension(Path, Nothing)
     End Function
 
     Public Sub DeleteFileLog()

@@ -19,11 +19,12 @@ Public Class FtpTransferCmd
 
 
     ''' <summary>
-    ''' The result keeps the leading space. With no space, Substring(-1) throws.
+    ''' The result keeps the leading space. With no space, the whole string is returned.
     ''' </summary>
     Public Shared Function GetCommand(ByVal code As String) As String
         Dim i As Integer
         i = code.IndexOf(" ")
+        If i = -1 Then Return code
         Return (code.Substring(i))
     End Function
     Public Shared Function GetCommand(ByVal code() As Byte) As String

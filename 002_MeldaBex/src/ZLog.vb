@@ -123,14 +123,11 @@ Public Class ZLog
 
     End Sub
     ''' <summary>
-    ''' Cuts at the last dot in the whole path. A path with no dot gives Left(..., -1), which
-    ''' throws.
+    ''' Cuts the extension of the file name. A file name with no dot comes back whole.
     ''' </summary>
     Private Function GetSubString(ByVal Path As String) As String
         'Recuperare il percorso del file senza estensione.
-        Dim intIndexDot As Integer
-        intIndexDot = Path.LastIndexOf(".")
-        Return Left(Path, intIndexDot)
+        Return System.IO.Path.ChangeExtension(Path, Nothing)
     End Function
     Public Sub DeleteFileLog()
         If File.Exists(FilePath) Then File.Delete(FilePath)
