@@ -139,11 +139,17 @@ Public Module Parts
         Return Path.Combine(FtpServer.Base, part & Guid.NewGuid().ToString("N") & ".log")
     End Function
 
-    ''' <summary>A caller's session, connected and logged in as anonymous.</summary>
-    Public Function Session(ByVal part As String, Optional ByVal log As String = Nothing, Optional ByVal timeout As Integer = 5) As Object
+    ''' <summary>A caller's session, connected to port on this machine.</summary>
+    Public Function Connected(ByVal part As String, ByVal port As Integer, Optional ByVal timeout As Integer = 5, Optional ByVal log As String = Nothing) As Object
         Dim ftp As Object = Make(part, "CustomFtp", If(log, LogPath(part)), 100, Lvl(part, "Messages"))
         ftp.FTP_StartCommInit(timeout, 1, 1, 0, 0)
-        Assert.True(ftp.Connect("127.0.0.1", FtpServer.Port))
+        Assert.True(ftp.Connect("127.0.0.1", port))
+        Return ftp
+    End Function
+
+    ''' <summary>A caller's session, connected to vsftpd and logged in as anonymous.</summary>
+    Public Function Session(ByVal part As String, Optional ByVal log As String = Nothing, Optional ByVal timeout As Integer = 5) As Object
+        Dim ftp As Object = Connected(part, FtpServer.Port, timeout, log)
         Assert.True(ftp.FTP_LogicalConnect("anonymous", "tester@example.com"))
         Return ftp
     End Function

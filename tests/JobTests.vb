@@ -23,9 +23,7 @@ Public Class JobTests
         Assert.True(Within(Function() ftp.FTP_LogicalConnect("anonymous", "x")))
 
         ' A session that waits for a slow reply is not woken by another session's replies.
-        Dim slow As Object = Make(part, "CustomFtp", LogPath(part), 100, Lvl(part, "Messages"))
-        slow.FTP_StartCommInit(5, 1, 1, 0, 0)
-        Assert.True(slow.Connect("127.0.0.1", FakeFtp.Start(3000, Nothing, "220 Ready", "|200 Slow")))
+        Dim slow As Object = Connected(part, FakeFtp.Start(3000, Nothing, "220 Ready", "|200 Slow"))
         Dim reply As Task(Of Object) = Task.Run(Function() slow.FTP_DoCommand("NOOP"))
         Assert.True(Session(part).CloseConnection())
         Assert.StartsWith("200 Slow", CStr(reply.Result))
@@ -33,9 +31,7 @@ Public Class JobTests
 
     <Theory, InlineData("TorviNex"), InlineData("MeldaBex")>
     Public Sub RefusedLoginAndClosedPort(ByVal part As String)
-        Dim ftp As Object = Make(part, "CustomFtp", LogPath(part), 100, Lvl(part, "Messages"))
-        ftp.FTP_StartCommInit(5, 1, 1, 0, 0)
-        Assert.True(ftp.Connect("127.0.0.1", FtpServer.Port))
+        Dim ftp As Object = Connected(part, FtpServer.Port)
         Assert.False(ftp.FTP_LogicalConnect("nobody", "secret"))
         Assert.False(ftp.Autenticated)
         ftp.CloseConnection()
@@ -60,9 +56,7 @@ Public Class JobTests
         busy.Stop()
 
         ' A PWD refused with no quoted path makes the login False, not an exception.
-        ftp = Make(part, "CustomFtp", LogPath(part), 100, Lvl(part, "Messages"))
-        ftp.FTP_StartCommInit(5, 1, 1, 0, 0)
-        Assert.True(ftp.Connect("127.0.0.1", FakeFtp.Start(0, Nothing, "220 Ready", "331 Password", "230 In", "550 No directory", "215 UNIX Type: L8")))
+        ftp = Connected(part, FakeFtp.Start(0, Nothing, "220 Ready", "331 Password", "230 In", "550 No directory", "215 UNIX Type: L8"))
         Assert.False(Within(Function() ftp.FTP_LogicalConnect("anonymous", "x")))
     End Sub
 
@@ -112,10 +106,8 @@ Public Class JobTests
 
         ' A listing in two pieces is read once each; a listing that the server aborts fails.
         Dim line As String = "-rw-r--r--    1 0        0               1 Mar 05  2020 "
-        ftp = Make(part, "CustomFtp", LogPath(part), 100, Lvl(part, "Messages"))
-        ftp.FTP_StartCommInit(5, 1, 1, 0, 0)
-        Assert.True(ftp.Connect("127.0.0.1", FakeFtp.Start(2500, line & "a.txt" & vbCrLf & "|" & line & "b.txt" & vbCrLf,
-            "220 Ready", "200 Type", "227 Entering Passive Mode ({0})", "150 Here" & vbCrLf & "|426 Aborted")))
+        ftp = Connected(part, FakeFtp.Start(2500, line & "a.txt" & vbCrLf & "|" & line & "b.txt" & vbCrLf,
+            "220 Ready", "200 Type", "227 Entering Passive Mode ({0})", "150 Here" & vbCrLf & "|426 Aborted"))
         list = Make(part, "FTPListaFile")
         Assert.False(Within(Function() ftp.FTP_List(list)))
         Assert.Equal(2, list.Count())
@@ -144,17 +136,13 @@ Public Class JobTests
         ftp.CloseConnection()
 
         ' A data connection that stalls past Timeout fails the download.
-        ftp = Make(part, "CustomFtp", LogPath(part), 100, Lvl(part, "Messages"))
-        ftp.FTP_StartCommInit(1, 1, 1, 0, 0)
-        Assert.True(ftp.Connect("127.0.0.1", FakeFtp.Start(4000, New String("a"c, 100) & "|" & New String("b"c, 100),
-            "220 Ready", "250 Ok", "200 Binary", "227 Entering Passive Mode ({0})", "150 Sending" & vbCrLf & "|226 Done")))
+        ftp = Connected(part, FakeFtp.Start(4000, New String("a"c, 100) & "|" & New String("b"c, 100),
+            "220 Ready", "250 Ok", "200 Binary", "227 Entering Passive Mode ({0})", "150 Sending" & vbCrLf & "|226 Done"), 1)
         Assert.False(Within(Function() ftp.FTP_GetFile("/x", "data.bin", target, Nothing, 0)))
 
         ' A download that the server aborts (426) fails.
-        ftp = Make(part, "CustomFtp", LogPath(part), 100, Lvl(part, "Messages"))
-        ftp.FTP_StartCommInit(5, 1, 1, 0, 0)
-        Assert.True(ftp.Connect("127.0.0.1", FakeFtp.Start(500, "part of it", "220 Ready", "250 Ok", "200 Binary",
-            "227 Entering Passive Mode ({0})", "150 Sending" & vbCrLf & "|426 Aborted")))
+        ftp = Connected(part, FakeFtp.Start(500, "part of it", "220 Ready", "250 Ok", "200 Binary",
+            "227 Entering Passive Mode ({0})", "150 Sending" & vbCrLf & "|426 Aborted"))
         Assert.False(Within(Function() ftp.FTP_GetFile("/x", "data.bin", target, Nothing, 0)))
     End Sub
 
@@ -172,10 +160,8 @@ Public Class JobTests
         ftp.CloseConnection()
 
         ' An upload that the server fails after the data (451) fails.
-        ftp = Make(part, "CustomFtp", LogPath(part), 100, Lvl(part, "Messages"))
-        ftp.FTP_StartCommInit(5, 1, 1, 0, 0)
-        Assert.True(ftp.Connect("127.0.0.1", FakeFtp.Start(500, "", "220 Ready", "250 Ok", "200 Binary",
-            "227 Entering Passive Mode ({0})", "150 Ok" & vbCrLf & "|451 Failure writing")))
+        ftp = Connected(part, FakeFtp.Start(500, "", "220 Ready", "250 Ok", "200 Binary",
+            "227 Entering Passive Mode ({0})", "150 Ok" & vbCrLf & "|451 Failure writing"))
         Assert.False(Within(Function() ftp.FTP_PutFile("/x", "up.bin", source, Nothing, 0)))
     End Sub
 
@@ -250,16 +236,12 @@ Public Class JobTests
         ftp.CloseConnection()
 
         ' A reply in two pieces is read whole; a server that closes gives "Error", not a hang.
-        ftp = Make(part, "CustomFtp", LogPath(part), 100, Lvl(part, "Messages"))
-        ftp.FTP_StartCommInit(5, 1, 1, 0, 0)
-        Assert.True(ftp.Connect("127.0.0.1", FakeFtp.Start(700, Nothing, "220 Ready", "200 N|OOP ok")))
+        ftp = Connected(part, FakeFtp.Start(700, Nothing, "220 Ready", "200 N|OOP ok"))
         Assert.StartsWith("200 NOOP ok", CStr(Within(Function() ftp.FTP_DoCommand("NOOP"))))
         Assert.Equal("Error", Within(Function() ftp.FTP_DoCommand("NOOP")))
 
         ' A reply later than Timeout is dropped, not taken as the next command's.
-        ftp = Make(part, "CustomFtp", LogPath(part), 100, Lvl(part, "Messages"))
-        ftp.FTP_StartCommInit(1, 1, 1, 0, 0)
-        Assert.True(ftp.Connect("127.0.0.1", FakeFtp.Start(1500, Nothing, "220 Ready", "|200 Late", "200 Second")))
+        ftp = Connected(part, FakeFtp.Start(1500, Nothing, "220 Ready", "|200 Late", "200 Second"), 1)
         Assert.Equal("Error", ftp.FTP_DoCommand("NOOP"))
         Assert.StartsWith("200 Second", CStr(Within(Function() ftp.FTP_DoCommand("NOOP"))))
     End Sub
