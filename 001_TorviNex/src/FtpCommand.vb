@@ -21,7 +21,7 @@ Public Class FtpCommand
     ''' </summary>
     Private _readBuffer(1024) As Byte
     Private m_dataReceive As String
-    Friend m_log As New ZLog("PelneLia", UtilSetting.CurrentDirectory.ToString & "\LogFTP.log")
+    Friend m_log As New ZLog("PelneLia", UtilSetting.CurrentDirectory & "\LogFTP.log")
     Private m_ControlledError As Boolean
     Dim TimeoutTimerDelegate As System.Threading.TimerCallback
     Dim TimeoutTimer As Threading.Timer
@@ -115,7 +115,7 @@ Public Class FtpCommand
                 ' more lines follow, "NNN " ends the reply. "230-Hi\n230 OK\n" is complete.
                 For i = 0 To ArrArrivo.Length - 1
                     If ArrArrivo(i).Trim.Length > 3 Then
-                        If CType(ArrArrivo(i).Chars(3), String) = "-" Then
+                        If ArrArrivo(i).Chars(3) = "-"c Then
                             bolMore = True
                         Else
                             bolMore = False
@@ -132,7 +132,7 @@ Public Class FtpCommand
                     strTemp = FtpTransferCmd.PulisciStringa(strTemp)
                     _sDataArrived &= strTemp
 
-                    m_dataReceive = _sDataArrived.Trim(CType(Chr(0), Char))
+                    m_dataReceive = _sDataArrived.Trim(Chr(0))
                     _sDataArrived = ""
                     Threading.Thread.Sleep(100)
                     receiveDone.Set() 'dico che ho finito...
@@ -239,7 +239,7 @@ Public Class FtpCommand
         If IsNothing(m_dataReceive) Then
             m_dataReceive = "Error"
         Else
-            m_dataReceive = m_dataReceive.Trim(CType(Chr(0), Char))
+            m_dataReceive = m_dataReceive.Trim(Chr(0))
         End If
         TimeoutTimer.Change(System.Threading.Timeout.Infinite, System.Threading.Timeout.Infinite) 'lo stoppo
         Return m_dataReceive

@@ -14,7 +14,7 @@ Public Class Setting
         Dim MyPath, MyName As String
         Dim i As Integer
 
-        MyPath = CType(Assembly.GetExecutingAssembly().GetName().CodeBase, String)
+        MyPath = Assembly.GetExecutingAssembly().GetName().CodeBase
         i = MyPath.LastIndexOf("\")
         MyName = Left(MyPath, i + 1) & "Config"
         Return MyName

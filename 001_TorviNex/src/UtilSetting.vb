@@ -8,7 +8,7 @@ Public Class UtilSetting
     Public Shared Function CurrentDirectory() As String
         Dim MyPath As String
         Dim i As Integer
-        MyPath = CType(Assembly.GetExecutingAssembly().GetName().CodeBase, String)
+        MyPath = Assembly.GetExecutingAssembly().GetName().CodeBase
         i = MyPath.LastIndexOf("\")
         If i = -1 Then
             Return ""

@@ -116,7 +116,7 @@ Public Class ZLog
         ' A message is written only when the configured level is at least its level. Chr(254)
         ' separates the fields, and CRLF pairs become spaces so each record stays on one line.
         If Livello >= TipoLivello Then
-            FileOut.WriteLine("[" & ModuleName & "]" & CType(Chr(254), String) & "[" & Creatore & "]" & CType(Chr(254), String) & "[" & CStr(Date.Today) & "]" & CType(Chr(254), String) & "[" & Date.Now.ToString("HH.mm.ss") & "]" & CType(Chr(254), String) & "[" & Position & "]" & CType(Chr(254), String) & MessaggioDaScrivere.Replace(Chr(13) & Chr(10), " "))
+            FileOut.WriteLine("[" & ModuleName & "]" & Chr(254) & "[" & Creatore & "]" & Chr(254) & "[" & CStr(Date.Today) & "]" & Chr(254) & "[" & Date.Now.ToString("HH.mm.ss") & "]" & Chr(254) & "[" & Position & "]" & Chr(254) & MessaggioDaScrivere.Replace(Chr(13) & Chr(10), " "))
         End If
         FileOut.Close()
 

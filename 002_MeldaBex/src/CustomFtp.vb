@@ -235,7 +235,7 @@ Public Class CustomFtp
         If FtpTransferCmd.GetCode(Risposta) <> "257" Then Corretto = False
         ' The 257 reply gives the baseline directory that FTP_Cwd compares against, e.g. 257
         ' "/home/data" is current → /home/data.
-        m_CurrentDirectory = PrendiDir(Risposta, Convert.ToString(Chr(34)))
+        m_CurrentDirectory = PrendiDir(Risposta, Chr(34))
 
         'Prendo info su server (per esclusione dal giro...)
         Risposta = FtpCommand.DoCommand("SYST")
@@ -371,7 +371,7 @@ Public Class CustomFtp
         'Prendo e uso le info sulla porta dati da utilizzare
         If FtpTransferCmd.GetCode(Risposta) <> "227" Then Return False
         ' PrendiPorta returns 0 when the 227 text cannot be parsed.
-        IpPortaDati = Convert.ToInt32(PrendiPorta(Risposta))
+        IpPortaDati = PrendiPorta(Risposta)
 
         CorettoData = FtpData.Connect(AddressInUse, IpPortaDati)
         If CorettoData = False Then Return False
@@ -563,7 +563,7 @@ Public Class CustomFtp
         Risposta = FtpCommand.DoCommand("PASV")
         'Prendo info sulla porta dati
         If FtpTransferCmd.GetCode(Risposta) <> "227" Then Corretto = False
-        IpPortaDati = Convert.ToInt32(PrendiPorta(Risposta))
+        IpPortaDati = PrendiPorta(Risposta)
 
         'Avvio connesione dati per Get
         Corretto2 = FtpData.Connect(AddressInUse, IpPortaDati)
@@ -636,7 +636,7 @@ Public Class CustomFtp
             Risposta = FtpCommand.DoCommand("PASV")
             'Prendo info sulla porta dati
             If FtpTransferCmd.GetCode(Risposta) <> "227" Then Return False
-            IpPortaDati = Convert.ToInt32(PrendiPorta(Risposta))
+            IpPortaDati = PrendiPorta(Risposta)
 
             'Apro connesione dati per Put
             CorrettoData = FtpData.Connect(AddressInUse, IpPortaDati)

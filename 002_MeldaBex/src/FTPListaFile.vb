@@ -82,7 +82,7 @@ Public Class FTPListaFile
 
         If FileTrovato = True Then
 
-            Return NameWithoutExtention(NomeFile) & "." & Format(Convert.ToInt32(NumeroTrovato), "000")
+            Return NameWithoutExtention(NomeFile) & "." & Format(NumeroTrovato, "000")
         Else
 
             'Per file non trovato restituisce il nome inviato in ingresso

@@ -12,7 +12,7 @@ Public Class FtpCommand
     ''' <summary>
     ''' The log is always written next to the application's current directory.
     ''' </summary>
-    Friend m_log As New ZLog("Z Ftp", UtilSetting.CurrentDirectory.ToString & "\LogFTP.log")
+    Friend m_log As New ZLog("Z Ftp", UtilSetting.CurrentDirectory & "\LogFTP.log")
     Private m_ControlledError As Boolean
     Private TimeoutTimerDelegate As TimerCallback
     Private TimeoutTimer As Threading.Timer
@@ -101,7 +101,7 @@ Public Class FtpCommand
                 Dim BytesRead As Integer = _socket.EndReceive(ar)
                 ' The search covers the whole buffer. This is valid only because the buffer is
                 ' replaced with a zeroed one after every read.
-                Dim TerminatorPosition As Integer = Array.IndexOf(_readBuffer, Byte.Parse(Convert.ToString(Asc(Network.Terminator))), 0, _readBuffer.Length)
+                Dim TerminatorPosition As Integer = Array.IndexOf(_readBuffer, CByte(Asc(Network.Terminator)), 0, _readBuffer.Length)
                 Dim DataArrived() As Byte
                 ' Keeps BytesRead + 1 bytes (indices 0..BytesRead). For example, 10 bytes read
                 ' gives 11, the last one zero and trimmed later.

@@ -49,7 +49,7 @@ Public Class FtpTransferCmd
     ''' Keeps bytes up to and including the first LF. With no LF, the result is empty.
     ''' </summary>
     Public Shared Function ResizeBuffer(ByVal Data() As Byte) As Byte()
-        Dim TerminatorPosition As Integer = Array.IndexOf(Data, Byte.Parse(Convert.ToString(Asc(Network.Terminator))), 0, Data.Length)
+        Dim TerminatorPosition As Integer = Array.IndexOf(Data, CByte(Asc(Network.Terminator)), 0, Data.Length)
         ReDim Preserve Data(TerminatorPosition)
         Return Data
     End Function

@@ -7,7 +7,7 @@ Imports System.Text
 Public Class Network
     Public Shared ReadOnly Property Terminator() As String
         Get
-            Return Convert.ToString(Chr(10)) ' Default line feed
+            Return Chr(10) ' Default line feed
         End Get
     End Property
     Public Shared ReadOnly Property TerminatorBytes() As Byte()
@@ -22,7 +22,7 @@ Public Class Network
     Public Shared Function CheckForTerminator(ByVal data() As Byte) As Boolean
         If Not data Is Nothing Then
             If data.Length >= Terminator.Length Then
-                Return (Terminator.Equals(Encoding.ASCII.GetString(data, Convert.ToInt32(data.Length - Terminator.Length), Convert.ToInt32(Terminator.Length))))
+                Return (Terminator.Equals(Encoding.ASCII.GetString(data, data.Length - Terminator.Length, Terminator.Length)))
             End If
         End If
         Return False
