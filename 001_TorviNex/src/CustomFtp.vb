@@ -211,7 +211,6 @@ Public Class CustomFtp
     ''' </summary>
     Function FTP_List(ByVal ListaFile As FTPListaFile) As Boolean
         Dim sTuttiIfile As String()
-        Dim Ok As Boolean
         Corretto = True
         If IsNothing(ListaFile) Then Return False
         Risposta = FtpCommand.DoCommand("TYPE A")
@@ -240,7 +239,7 @@ Public Class CustomFtp
         If ResponceControls(Risposta, "226,250") = False Then
             Corretto = False
         End If
-        Ok = SetFilesItems(sTuttiIfile, ListaFile)
+        SetFilesItems(sTuttiIfile, ListaFile)
 
         Return Corretto
     End Function

@@ -182,7 +182,7 @@ Public Class FtpCommand
         End Try
 
         Try
-            Dim bytesSent As Integer = _socket.EndSend(ar)
+            _socket.EndSend(ar)
             sendDone.Set() 'intende che ho finito...
         Catch ex As Exception
             ErrorDescrition = Err.Number & " " & ex.ToString

@@ -52,8 +52,7 @@ Public Class FtpData
     End Sub
 
     Public Overrides Function Connect(ByVal address As String, ByVal port As Integer) As Boolean
-        Dim toret As Boolean = MyBase.Connect(address, port)
-        Return toret
+        Return MyBase.Connect(address, port)
 
     End Function
     Private Sub Receive()
@@ -122,7 +121,7 @@ Public Class FtpData
 
         Try
             ' Complete sending the data to the remote device.
-            Dim bytesSent As Integer = _socket.EndSend(ar)
+            _socket.EndSend(ar)
 
 
             ' Signal that all bytes have been sent.

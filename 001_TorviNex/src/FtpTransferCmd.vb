@@ -27,8 +27,7 @@ Public Class FtpTransferCmd
     End Function
 
     Public Shared Function GetCommand(ByVal code() As Byte) As String
-        Dim strTemp As String = Network.GetString(code)
-        Return GetCommand(strTemp)
+        Return GetCommand(Network.GetString(code))
     End Function
 
     Public Shared Function Concat(ByVal Comando As String, ByVal Dati As String) As String

@@ -154,8 +154,7 @@ Public Class ZLog
         If System.IO.File.Exists(FilePath) Then
             Dim MyStreamReader As System.IO.StreamReader = New System.IO.StreamReader(FilePath)
             Dim Temp As String
-            Dim Temp2() As Char = {ControlChars.NullChar}
-            Temp = MyStreamReader.ReadToEnd().Trim(Temp2)
+            Temp = MyStreamReader.ReadToEnd().Trim(ControlChars.NullChar)
             MyStreamReader.Close()
             Return Temp
         Else

@@ -216,7 +216,6 @@ Public Class CustomFtp
         ' Expected codes are 331 after USER, 230 after PASS, 257 after PWD and 215 after SYST.
         ' Only a PASS reply other than 230 aborts; every other mismatch only clears Corretto.
         ' Autenticated becomes True whenever PASS got 230, even if the function returns False.
-        Dim sDir As Boolean
         Corretto = True
 
         'Invio Utente
@@ -254,8 +253,7 @@ Public Class CustomFtp
             Risposta = FtpCommand.DoCommand("SITE DIRSTYLE")
             ' IsDosDirOn needs the whole reply to equal the message exactly, with no code prefix
             ' and the same case. Otherwise the QUOTE form is sent as well.
-            sDir = IsDosDirOn(Risposta)
-            If sDir = False Then Risposta = FtpCommand.DoCommand("QUOTE SITE DIRSTYLE")
+            If IsDosDirOn(Risposta) = False Then Risposta = FtpCommand.DoCommand("QUOTE SITE DIRSTYLE")
         End If
         m_autenticated = True
 
@@ -358,7 +356,6 @@ Public Class CustomFtp
     ''' </summary>
     Public Function FTP_List(ByVal ListaFile As FTPListaFile) As Boolean
 
-        Dim CorettoData As Boolean
         Dim sTutti_i_file() As String
         Corretto = True
 
@@ -373,8 +370,7 @@ Public Class CustomFtp
         ' PrendiPorta returns 0 when the 227 text cannot be parsed.
         IpPortaDati = PrendiPorta(Risposta)
 
-        CorettoData = FtpData.Connect(AddressInUse, IpPortaDati)
-        If CorettoData = False Then Return False
+        If FtpData.Connect(AddressInUse, IpPortaDati) = False Then Return False
 
         Risposta = FtpCommand.DoCommand("LIST")
         'Devo anche controllare che arrivi una risposta di tipo 150 o prossima
@@ -538,7 +534,6 @@ Public Class CustomFtp
     , ByRef Progress As ProgressBar, ByVal FileLenght As Integer) As Boolean
 
         Dim SenzBar As Boolean
-        Dim Corretto2 As Boolean
         Corretto = True
 
         ' The bar is used only when one is supplied and FileLenght is above zero. Its Maximum is
@@ -566,8 +561,7 @@ Public Class CustomFtp
         IpPortaDati = PrendiPorta(Risposta)
 
         'Avvio connesione dati per Get
-        Corretto2 = FtpData.Connect(AddressInUse, IpPortaDati)
-        If Corretto2 = False Then Return False
+        If FtpData.Connect(AddressInUse, IpPortaDati) = False Then Return False
 
         'Gestione della prassi sul canale del comando.
         Risposta = FtpCommand.DoCommand("RETR " & theName)
@@ -610,7 +604,6 @@ Public Class CustomFtp
         SyncLock Me
             Dim ConBar As Boolean = False
             Corretto = True
-            Dim CorrettoData As Boolean
 
             If Not (Progress Is Nothing OrElse FileLenght <= 0) Then ConBar = True
 
@@ -639,8 +632,7 @@ Public Class CustomFtp
             IpPortaDati = PrendiPorta(Risposta)
 
             'Apro connesione dati per Put
-            CorrettoData = FtpData.Connect(AddressInUse, IpPortaDati)
-            If CorrettoData = False Then Return False
+            If FtpData.Connect(AddressInUse, IpPortaDati) = False Then Return False
 
             'Gestione della prassi sul canale del comando.
             Risposta = FtpCommand.DoCommand("STOR " & theName)

@@ -176,7 +176,7 @@ Public Class FtpCommand
         End Try
         ' Complete sending the data to the remote device.
         Try
-            Dim bytesSent As Integer = _socket.EndSend(ar)
+            _socket.EndSend(ar)
             sendDone.Set()
         Catch ex As Exception
             ErrorDescrition = Err.Number & " " & ex.ToString

@@ -54,10 +54,7 @@ Public Class FtpData
 
     Overloads Overrides Function Connect(ByVal address As String, ByVal port As Integer) As Boolean
 
-        Dim TmpCollegamento As Boolean
-        TmpCollegamento = MyBase.Connect(address, port)
-
-        Return TmpCollegamento
+        Return MyBase.Connect(address, port)
 
     End Function 'Connect
 
@@ -150,7 +147,7 @@ Public Class FtpData
         End Try
 
         Try
-            Dim bytesSent As Integer = _socket.EndSend(ar)
+            _socket.EndSend(ar)
             sendDone.Set()
             ' Signal that all bytes have been sent.
 

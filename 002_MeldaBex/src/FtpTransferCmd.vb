@@ -28,9 +28,7 @@ Public Class FtpTransferCmd
         Return (code.Substring(i))
     End Function
     Public Shared Function GetCommand(ByVal code() As Byte) As String
-        Dim Code2 As String = Network.GetString(code)
-
-        Return GetCommand(Code2)
+        Return GetCommand(Network.GetString(code))
 
     End Function
     Public Shared Function Concat(ByVal Comando As String, ByVal Dati As String) As String

@@ -72,8 +72,7 @@ Public Class ZLog
 
         Set(ByVal Value As Integer)
             ' Stored in bytes at 1000 per KB. 100 gives 100000, and the getter returns bytes.
-            Value = Value * 1000
-            DimensioneMax = Value
+            DimensioneMax = Value * 1000
         End Set
     End Property
 
@@ -115,8 +114,7 @@ Public Class ZLog
         Dim FI As New FileInfo(Path)
         ' The size is checked after writing, so the file can pass the limit by one entry. Any
         ' earlier .old is deleted first, keeping a single backup.
-        Dim Dim2 As Integer = FI.Length
-        If Dim2 > DimensioneMax Then
+        If FI.Length > DimensioneMax Then
             If File.Exists(GetSubString(FilePath) & ".old") Then File.Delete(GetSubString(FilePath) & ".old")
             File.Move(FilePath, GetSubString(FilePath) & ".old")
         End If
@@ -136,12 +134,11 @@ Public Class ZLog
     Public Function Read() As String
         If File.Exists(FilePath) = True Then
             Dim st As New StreamReader(FilePath)
-            Dim Letto As String = st.ReadToEnd()
-            Dim Letto2 As String
+            Dim Letto As String
             ' Trailing and leading null characters are removed before returning.
-            Letto2 = Letto.Trim(Chr(0))
+            Letto = st.ReadToEnd().Trim(Chr(0))
             st.Close()
-            Return Letto2
+            Return Letto
         Else
             Return ""
         End If
