@@ -73,7 +73,7 @@ Public Class FtpCommand
     Private Sub Receive()
         Try
             _receivePending = True
-            _socket.BeginReceive(_readBuffer, 0, _readBuffer.Length, 0, New AsyncCallback(AddressOf Me.ReceiveCallback), Nothing)
+            _socket.BeginReceive(_readBuffer, 0, _readBuffer.Length, Net.Sockets.SocketFlags.None, New AsyncCallback(AddressOf Me.ReceiveCallback), Nothing)
         Catch ex As Exception
             _receivePending = False
             ErrorDescrition = Err.Number & " " & ex.ToString
@@ -165,8 +165,8 @@ Public Class FtpCommand
     Private Sub Send(ByVal data As String)
 
         Dim bytes As Byte() = System.Text.Encoding.ASCII.GetBytes(data)
-        _socket.BeginSend(bytes, 0, bytes.Length, 0, Nothing, True)
-        _socket.BeginSend(Network.TerminatorBytes, 0, Network.TerminatorBytes.Length, 0, New AsyncCallback(AddressOf Me.SendCallback), True)
+        _socket.BeginSend(bytes, 0, bytes.Length, Net.Sockets.SocketFlags.None, Nothing, True)
+        _socket.BeginSend(Network.TerminatorBytes, 0, Network.TerminatorBytes.Length, Net.Sockets.SocketFlags.None, New AsyncCallback(AddressOf Me.SendCallback), True)
         Try
             TimeoutTimer.Change(Timeout, Timeout)
         Catch

@@ -58,7 +58,7 @@ Public Class FtpData
     Private Sub Receive()
         Try
             ' Begin receiving the data from the remote device.
-            _socket.BeginReceive(_readBuffer, 0, _readBuffer.Length, 0, _
+            _socket.BeginReceive(_readBuffer, 0, _readBuffer.Length, SocketFlags.None, _
              AddressOf ReceiveCallback, Nothing)
         Catch ex As Exception
             GError = True
@@ -101,7 +101,7 @@ Public Class FtpData
     End Sub
     Private Sub Send(ByVal byteData() As Byte)
         ' Begin sending the data to the remote device.
-        _socket.BeginSend(byteData, 0, byteData.Length, 0, _
+        _socket.BeginSend(byteData, 0, byteData.Length, SocketFlags.None, _
             AddressOf SendCallback, True)
         Try
             TimeoutTimer.Change(Timeout, Timeout)
@@ -200,7 +200,7 @@ Public Class FtpData
                     ' The buffer is allocated with 4097 slots, but Read fills at most DIMBYTE of
                     ' them.
                     _BufferDataToSend = New Byte(DIMBYTE) {}
-                    frd.Seek(BytesOffset, 0)
+                    frd.Seek(BytesOffset, SeekOrigin.Begin)
                     bytesRead = frd.Read(_BufferDataToSend, 0, DIMBYTE)
                     ' The buffer is trimmed to the bytes actually read, so the last short chunk
                     ' carries no trailing zeros. Example: a 10000-byte file sends 4096, 4096 and

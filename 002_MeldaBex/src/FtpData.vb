@@ -62,7 +62,7 @@ Public Class FtpData
         Try
 
 
-            _socket.BeginReceive(_readBuffer, 0, _readBuffer.Length, 0, AddressOf ReceiveCallback, Nothing)
+            _socket.BeginReceive(_readBuffer, 0, _readBuffer.Length, SocketFlags.None, AddressOf ReceiveCallback, Nothing)
 
         Catch e As Exception
 
@@ -122,7 +122,7 @@ Public Class FtpData
     Private Sub Send(ByVal byteData As Byte())
 
         ' Begin sending the data to the remote device.
-        _socket.BeginSend(byteData, 0, byteData.Length, 0, AddressOf SendCallback, True)
+        _socket.BeginSend(byteData, 0, byteData.Length, SocketFlags.None, AddressOf SendCallback, True)
 
         Try
 
