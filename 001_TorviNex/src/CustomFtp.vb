@@ -250,10 +250,10 @@ Public Class CustomFtp
     Private Function ResponceControls(ByVal Risposta As String, ByVal RisposteConsentite As String) As Boolean
         Dim sElencoRisp As String()
         sElencoRisp = RisposteConsentite.Split(",".ToCharArray)
-        Dim sRispAtteso As String = GetCode(Risposta)
+        Dim sRisposta As String = GetCode(Risposta)
         Dim i As Integer
         For i = 0 To sElencoRisp.Length - 1
-            If sRispAtteso = sElencoRisp(i).Trim Then
+            If sRisposta = sElencoRisp(i).Trim Then
                 Return True
             End If
         Next i

@@ -11,13 +11,12 @@ Public Class Setting
     ''' result is just "Config".
     ''' </summary>
     Function GetFilePath() As String
-        Dim MyPath, MyName As String
+        Dim MyPath As String
         Dim i As Integer
 
         MyPath = Assembly.GetExecutingAssembly().GetName().CodeBase
         i = MyPath.LastIndexOf("\")
-        MyName = Left(MyPath, i + 1) & "Config"
-        Return MyName
+        Return Left(MyPath, i + 1) & "Config"
     End Function
 
     ReadOnly Property FileExist() As Boolean
@@ -34,20 +33,20 @@ Public Class Setting
     ''' </summary>
     Sub Read()
         Dim MyStreamReader As System.IO.StreamReader
-        Dim TempRead As String = ""
         Dim TempHost As String = ""
+        Dim TempPort As String = ""
 
         If FileExist Then
             MyStreamReader = System.IO.File.OpenText(GetFilePath())
 
             While MyStreamReader.Peek() >= 0
-                TempRead &= MyStreamReader.ReadLine()
                 TempHost &= MyStreamReader.ReadLine()
+                TempPort &= MyStreamReader.ReadLine()
             End While
             MyStreamReader.Close()
 
-            Ip = Trim(TempRead)
-            Porta = CInt(Trim(TempHost))
+            Ip = Trim(TempHost)
+            Porta = CInt(Trim(TempPort))
         End If
 
     End Sub

@@ -8,13 +8,13 @@ Public Class Setting
     End Sub
 
     Public Function GetFilePath() As String
-        Dim thisAssemblyName As String = System.Reflection.Assembly.GetExecutingAssembly.GetName.CodeBase
+        Dim thisAssemblyCodeBase As String = System.Reflection.Assembly.GetExecutingAssembly.GetName.CodeBase
         Dim nPos As Integer
 
-        nPos = thisAssemblyName.LastIndexOf("\")
+        nPos = thisAssemblyCodeBase.LastIndexOf("\")
         ' With no backslash, nPos is -1 and the result is just "Config", a path relative to the
         ' working directory.
-        Return thisAssemblyName.Substring(0, nPos + 1) & "Config"
+        Return thisAssemblyCodeBase.Substring(0, nPos + 1) & "Config"
     End Function
 
 

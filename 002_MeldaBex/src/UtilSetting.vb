@@ -6,12 +6,12 @@ Public Class UtilSetting
     ''' This returns "" when the CodeBase text has no backslash.
     ''' </summary>
     Public Shared Function CurrentDirectory() As String
-        Dim thisAssemblyName As String = System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase
+        Dim thisAssemblyCodeBase As String = System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase
         Dim nPos As Integer
 
-        nPos = thisAssemblyName.LastIndexOf("\")
+        nPos = thisAssemblyCodeBase.LastIndexOf("\")
         If nPos = -1 Then Return ""
-        Return thisAssemblyName.Substring(0, nPos)
+        Return thisAssemblyCodeBase.Substring(0, nPos)
     End Function
 
 End Class
