@@ -144,6 +144,13 @@ Public Class JobTests
         ftp = Connected(part, FakeFtp.Start(500, "part of it", "220 Ready", "250 Ok", "200 Binary",
             "227 Entering Passive Mode ({0})", "150 Sending" & vbCrLf & "|426 Aborted"))
         Assert.False(Within(Function() ftp.FTP_GetFile("/x", "data.bin", target, Nothing, 0)))
+
+        ' A short transfer can end before the 150 is read, so one read holds the 150 and the 226.
+        ftp = Connected(part, FakeFtp.Start(0, "all of it", "220 Ready", "250 Ok", "200 Binary",
+            "227 Entering Passive Mode ({0})", "150 Sending" & vbCrLf & "226 Done", "200 Noop"))
+        Assert.True(Within(Function() ftp.FTP_GetFile("/x", "data.bin", target, Nothing, 0)))
+        Assert.Equal("all of it", File.ReadAllText(target))
+        Assert.StartsWith("200", ftp.FTP_DoCommand("NOOP"))
     End Sub
 
     <Theory, InlineData("TorviNex"), InlineData("MeldaBex")>

@@ -17,6 +17,11 @@ Public Class FtpCommand
     Private _receivePending As Boolean
     Private _sDataArrived As String = String.Empty
     ''' <summary>
+    ''' A second complete reply that came in the same read as the one returned, such as the 226
+    ''' after a 150 when a short transfer ends at once. The next DoCommand("") returns it.
+    ''' </summary>
+    Private _sNextReply As String
+    ''' <summary>
     ''' The upper bound is 1024, so the buffer holds 1025 bytes.
     ''' </summary>
     Private _readBuffer(1024) As Byte
@@ -129,6 +134,17 @@ Public Class FtpCommand
 
                     'ha tutta la stringa...
                     strTemp = Network.GetString(tempData)
+                    ' The first line "NNN text" ends the reply; complete lines after it are kept.
+                    For i = 0 To ArrArrivo.Length - 2
+                        If ArrArrivo(i).Length > 3 AndAlso IsNumeric(ArrArrivo(i).Substring(0, 3)) AndAlso ArrArrivo(i).Chars(3) = " "c Then
+                            Dim sResto As String = String.Join(vbLf, ArrArrivo, i + 1, ArrArrivo.Length - i - 1)
+                            If sResto.Trim(Chr(0)).Trim <> "" AndAlso strTemp.TrimEnd(Chr(0)).EndsWith(vbLf) Then
+                                _sNextReply = FtpTransferCmd.PulisciStringa(sResto)
+                                strTemp = String.Join(vbLf, ArrArrivo, 0, i + 1)
+                            End If
+                            Exit For
+                        End If
+                    Next
                     strTemp = FtpTransferCmd.PulisciStringa(strTemp)
                     _sDataArrived &= strTemp
 
@@ -209,6 +225,9 @@ Public Class FtpCommand
         receiveDone.Reset()
         sendDone.Reset()
         m_dataReceive = Nothing
+        ' A blank command takes the reply held back from the last read; a new command drops it.
+        Dim sHeld As String = If(Comando.Trim = "", _sNextReply, Nothing)
+        _sNextReply = Nothing
         Threading.Thread.Sleep(50)
         If Comando.Trim <> "" Then
             Send(Comando)
@@ -226,7 +245,14 @@ Public Class FtpCommand
         sendDone.Reset()
 
         ' A read that is still pending takes this reply; a second one would share its buffer.
-        If _receivePending Then TimeoutTimer.Change(Timeout, Timeout) Else Receive()
+        If sHeld <> "" Then
+            m_dataReceive = sHeld
+            receiveDone.Set()
+        ElseIf _receivePending Then
+            TimeoutTimer.Change(Timeout, Timeout)
+        Else
+            Receive()
+        End If
         receiveDone.WaitOne()
 
         Threading.Thread.Sleep(50)

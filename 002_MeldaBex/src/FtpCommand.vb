@@ -54,6 +54,11 @@ Public Class FtpCommand
     End Function
 
 
+    ''' <summary>
+    ''' A second complete reply that came in the same read as the one returned, such as the 226
+    ''' after a 150 when a short transfer ends at once. The next DoCommand("") returns it.
+    ''' </summary>
+    Private _sNextReply As String
     Private _sDataArrived As String = ""
     ''' <summary>
     ''' True from BeginReceive until its callback runs; a read still pending after a timeout waits
@@ -125,9 +130,20 @@ Public Class FtpCommand
                 ' Complete when the chunk holds an LF and the last line is not a continuation. The
                 ' accumulated text becomes the reply.
                 If Not (TerminatorPosition = -1 OrElse CodaAcapo = True) Then
+                    ' The first line "NNN text" ends the reply; complete lines after it are kept.
+                    For i = 0 To Strs.Length - 2
+                        If Strs(i).Length > 3 AndAlso IsNumeric(Strs(i).Substring(0, 3)) AndAlso Strs(i)(3) = " " Then
+                            Dim Resto As String = String.Join(vbLf, Strs, i + 1, Strs.Length - i - 1)
+                            If Resto.Trim(Chr(0)).Trim <> "" AndAlso Str.TrimEnd(Chr(0)).EndsWith(vbLf) Then
+                                _sNextReply = FtpTransferCmd.PulisciStringa(Resto)
+                                Str = String.Join(vbLf, Strs, 0, i + 1)
+                            End If
+                            Exit For
+                        End If
+                    Next
                     'Rimuove eventuali interruzioni di linea
                     'ho provato a togliere il codice nella risposta ed ho avuto problemi (IMPORTANTE)
-                    Str = FtpTransferCmd.PulisciStringa(Network.GetString(DataArrived))
+                    Str = FtpTransferCmd.PulisciStringa(Str)
                     _sDataArrived &= Str
                     m_dataReceive = _sDataArrived.Trim(Chr(0))
                     _sDataArrived = ""
@@ -210,6 +226,9 @@ Public Class FtpCommand
         receiveDone.Reset()
         sendDone.Reset()
         m_dataReceive = Nothing
+        ' A blank command takes the reply held back from the last read; a new command drops it.
+        Dim sHeld As String = If(Comando.Trim = "", _sNextReply, Nothing)
+        _sNextReply = Nothing
         Thread.Sleep(50)
         If Not Comando.Trim = "" Then
             Send(Comando)
@@ -223,7 +242,14 @@ Public Class FtpCommand
         receiveDone.Reset()
         sendDone.Reset()
         ' A read that is still pending takes this reply; a second one would share its buffer.
-        If _receivePending Then TimeoutTimer.Change(Timeout, Timeout) Else Receive()
+        If sHeld <> "" Then
+            m_dataReceive = sHeld
+            receiveDone.Set()
+        ElseIf _receivePending Then
+            TimeoutTimer.Change(Timeout, Timeout)
+        Else
+            Receive()
+        End If
         receiveDone.WaitOne()
         Thread.Sleep(50)
         m_log.WriteLog("2.1", "Received:   " & FtpTransferCmd.ClearNonValidValue(m_dataReceive), Level.Messages, "")
