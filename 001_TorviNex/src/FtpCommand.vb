@@ -244,7 +244,8 @@ Public Class FtpCommand
         receiveDone.Reset()
         sendDone.Reset()
 
-        ' A read that is still pending takes this reply; a second one would share its buffer.
+        ' A held reply answers at once. A read that is still pending takes this reply; a second
+        ' one would share its buffer.
         If sHeld <> "" Then
             m_dataReceive = sHeld
             receiveDone.Set()
